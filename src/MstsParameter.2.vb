@@ -1,4 +1,21 @@
 ''' <summary>
+''' Base of the single values held in a block. A value is null until one is given or read.
+''' </summary>
+Public MustInherit Class MstsValue
+    Public Name As String
+    Protected fNull As Boolean = True
+
+    Public ReadOnly Property IsNull() As Boolean
+        Get
+            Return fNull
+        End Get
+    End Property
+
+    Public MustOverride Sub Clear()
+
+End Class
+
+''' <summary>
 ''' A byte value that can also be null. ToString writes it as two lowercase hex digits.
 ''' </summary>
 Public Class MstsByte
@@ -161,6 +178,125 @@ Public Class MstsFloat
     Public Overrides Function ToString() As String
         ' Also formatted with the current culture.
         Return fValue.ToString
+    End Function
+
+End Class
+
+''' <summary>
+''' An unsigned 32-bit value, written in decimal.
+''' </summary>
+Public Class MstsUint
+    Inherits MstsValue
+    Private fValue As UInt32
+
+    Public Sub New()
+        Clear()
+    End Sub
+
+    Public Sub New(ByVal aName As String)
+        Name = aName
+        Clear()
+    End Sub
+
+    Public Sub New(ByVal aName As String, ByVal value As UInt32)
+        Name = aName
+        fValue = value
+        fNull = False
+    End Sub
+
+    Public Property value() As UInt32
+        Get
+            Return fValue
+        End Get
+        Set(ByVal Value As UInt32)
+            fValue = Value
+            fNull = False
+        End Set
+    End Property
+
+    Public Overrides Sub Clear()
+        fValue = 0
+        fNull = True
+    End Sub
+
+    Public Overrides Function ToString() As String
+        Return fValue.ToString
+    End Function
+
+End Class
+
+''' <summary>
+''' A signed 32-bit value, written in decimal.
+''' </summary>
+Public Class MstsSint
+    Inherits MstsValue
+    Private fValue As Int32
+
+    Public Sub New()
+        Clear()
+    End Sub
+
+    Public Sub New(ByVal aName As String, ByVal value As Int32)
+        Name = aName
+        fValue = value
+        fNull = False
+    End Sub
+
+    Public Property value() As Int32
+        Get
+            Return fValue
+        End Get
+        Set(ByVal Value As Int32)
+            fValue = Value
+            fNull = False
+        End Set
+    End Property
+
+    Public Overrides Sub Clear()
+        fValue = 0
+        fNull = True
+    End Sub
+
+    Public Overrides Function ToString() As String
+        Return fValue.ToString
+    End Function
+
+End Class
+
+''' <summary>
+''' A text value. It starts empty rather than Nothing, so a writer can always measure it.
+''' </summary>
+Public Class MstsString
+    Inherits MstsValue
+    Private fValue As String = ""
+
+    Public Sub New()
+        Clear()
+    End Sub
+
+    Public Sub New(ByVal aName As String, ByVal value As String)
+        Name = aName
+        fValue = value
+        fNull = False
+    End Sub
+
+    Public Property value() As String
+        Get
+            Return fValue
+        End Get
+        Set(ByVal Value As String)
+            fValue = Value
+            fNull = False
+        End Set
+    End Property
+
+    Public Overrides Sub Clear()
+        fValue = ""
+        fNull = True
+    End Sub
+
+    Public Overrides Function ToString() As String
+        Return fValue
     End Function
 
 End Class

@@ -462,7 +462,7 @@ Public Class Profile
             Return newProfileParts
         End Function
 
-        Public ReadOnly Property Exists(ByVal part_name As String)
+        Public Default ReadOnly Property Exists(ByVal part_name As String)
             Get
                 Return Part.ContainsKey(part_name)
             End Get

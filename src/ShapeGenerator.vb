@@ -105,9 +105,9 @@ Public Class ShapeGenerator
                 If fProfile.Parts(partName) Then
                     Dim part As Profile.ProfilePart = fProfile.Parts.Part(partName)
                     ' Not applies only to the first operand, so a part is generated only when
-                    ' Item(part.Tag) is False and Drop is null. And does not short-circuit, so
+                    ' IsDropPart(part.Tag) is False and Drop is null. And does not short-circuit, so
                     ' both sides are always evaluated.
-                    If Not detail.LodObject.Item(part.Tag) And part.Drop.IsNull Then
+                    If Not detail.LodObject.IsDropPart(part.Tag) And part.Drop.IsNull Then
                         ' Top-level parts pass an empty parent. Quality is a percentage turned
                         ' into a fraction here, so 50 becomes 0.5.
                         GenerateStraightPart(parentTag, detail.LodObject.Origin.X.value, detail.LodObject.Origin.Y.value, detail.LodObject.Origin.Z.value, "", part, length, origin_x, origin_y, rotation, distance, detail.Quality.perc.value / 100, detail.LodObject.SubObjectId.Id.value, startPath, endPath, dist)
@@ -122,7 +122,7 @@ Public Class ShapeGenerator
                 For Each partName As String In subobject.Part.ConvertAll(Function(u) u.PartName.value)
                     If fProfile.Parts(partName) Then
                         Dim part As Profile.ProfilePart = fProfile.Parts.Part(partName)
-                        If Not subobject.Item(part.Tag) And part.Drop.IsNull Then
+                        If Not subobject.IsDropPart(part.Tag) And part.Drop.IsNull Then
                             GenerateStraightPart(subobject.Tag, subobject.Origin.X.value, subobject.Origin.Y.value, subobject.Origin.Z.value, parentTag, part, length, origin_x, origin_y, rotation, distance, detail.Quality.perc.value / 100, subobject.SubObjectId.Id.value, startPath, endPath, dist)
                         End If
                     Else
@@ -466,7 +466,7 @@ Public Class ShapeGenerator
             For Each partName As String In detail.LodObject.Part.ConvertAll(Function(u) u.PartName.value)
                 If fProfile.Parts(partName) Then
                     Dim part As Profile.ProfilePart = fProfile.Parts.Part(partName)
-                    If Not detail.LodObject.Item(part.Tag) And part.Drop.IsNull Then
+                    If Not detail.LodObject.IsDropPart(part.Tag) And part.Drop.IsNull Then
                         GenerateCurvePart(parentTag, detail.LodObject.Origin.X.value, detail.LodObject.Origin.Y.value, detail.LodObject.Origin.Z.value, "", part, radius, angle, origin_x, origin_y, rotation, distance, detail.Quality.perc.value / 100, detail.LodObject.SubObjectId.Id.value, startPath, endPath, dist)
                     End If
                 Else
@@ -477,7 +477,7 @@ Public Class ShapeGenerator
                 For Each partName As String In subobject.Part.ConvertAll(Function(u) u.PartName.value)
                     If fProfile.Parts(partName) Then
                         Dim part As Profile.ProfilePart = fProfile.Parts.Part(partName)
-                        If Not subobject.Item(part.Tag) And part.Drop.IsNull Then
+                        If Not subobject.IsDropPart(part.Tag) And part.Drop.IsNull Then
                             GenerateCurvePart(subobject.Tag, subobject.Origin.X.value, subobject.Origin.Y.value, subobject.Origin.Z.value, parentTag, part, radius, angle, origin_x, origin_y, rotation, distance, detail.Quality.perc.value / 100, subobject.SubObjectId.Id.value, startPath, endPath, dist)
                         End If
                     Else

@@ -2,7 +2,7 @@ Imports OrtsProfileLib.ProfileLib
 
 Public Class ProfilePackages
     Public Package As New Dictionary(Of String, ProfilePackage)
-    Public packageErrors As StreamErrors
+    Public packageErrors As PackageErrors
     ''' <summary>
     ''' Returns True only when the key is present and the stored package's Tag equals it. A missing
     ''' key makes the indexer throw, and that is reported as False.
