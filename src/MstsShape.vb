@@ -2867,6 +2867,7 @@ Public Class MstsShape
                             End Function 'OverridesHasContent
 
                             Public Overrides Sub readcontentfromstream(ByVal stream As MstsStreamReader)
+                                lightCfgIdxs = New List(Of MstsUint)
                                 stream.ReadUint(numEntries)
                                 Do Until stream.IsAtEnd(Token)
                                     Dim i As New MstsUint("idx", 0)
@@ -3035,6 +3036,7 @@ Public Class MstsShape
                             End Function 'OverridesHasContent
 
                             Public Overrides Sub readcontentfromstream(ByVal stream As MstsStreamReader)
+                                uvIdxs = New List(Of MstsUint)
                                 stream.ReadUint(num)
                                 Do Until stream.IsAtEnd(Token)
                                     Dim i As New MstsUint("uvidx", 0)

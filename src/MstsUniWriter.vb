@@ -8,11 +8,20 @@ Public Class MstsUniWriter
     ''' True while nothing has been written on the current line.
     ''' </summary>
     Private fLineStart As Boolean = True
+    ''' <summary>
+    ''' The indent of the content being written, for a value that follows a nested block.
+    ''' </summary>
+    Private fIndent As Byte = 0
 
     Private Sub WriteText(ByVal text As String)
         Dim bytes() As Byte = System.Text.Encoding.Unicode.GetBytes(text)
         basestream.Write(bytes, 0, bytes.Length)
         fLineStart = False
+    End Sub
+
+    Private Sub WriteValue(ByVal text As String)
+        If fLineStart Then WriteText(New String(vbTab, fIndent))
+        WriteText(" " & text)
     End Sub
 
     Public Sub WriteCrLf()
@@ -44,6 +53,7 @@ Public Class MstsUniWriter
         WriteText(New String(vbTab, indent) & token.Name)
         If token.Tag <> "" Then WriteText(" " & Quoted(token.Tag))
         WriteText(" (")
+        fIndent = indent + 1
     End Sub
 
     Public Overrides Sub WriteEnd(ByVal token As MstsToken, ByVal indent As Byte, ByVal hasContent As Boolean)
@@ -54,18 +64,19 @@ Public Class MstsUniWriter
             WriteText(" )")
         End If
         WriteCrLf()
+        fIndent = indent
     End Sub
 
     Public Overrides Sub WriteDword(ByVal dword As MstsDword)
-        WriteText(" " & dword.ToString)
+        WriteValue(dword.ToString)
     End Sub
 
     Public Overrides Sub WriteByte(ByVal bytes As MstsByte)
-        WriteText(" " & bytes.ToString)
+        WriteValue(bytes.ToString)
     End Sub
 
     Public Overrides Sub WriteUint(ByVal uint As MstsUint)
-        WriteText(" " & uint.ToString)
+        WriteValue(uint.ToString)
     End Sub
 
     ''' <summary>
@@ -75,15 +86,15 @@ Public Class MstsUniWriter
     End Sub
 
     Public Overrides Sub WriteSint(ByVal sint As MstsSint)
-        WriteText(" " & sint.ToString)
+        WriteValue(sint.ToString)
     End Sub
 
     Public Overrides Sub WriteFloat(ByVal float As MstsFloat)
-        WriteText(" " & float.value.ToString("R", Globalization.CultureInfo.InvariantCulture))
+        WriteValue(float.value.ToString("R", Globalization.CultureInfo.InvariantCulture))
     End Sub
 
     Public Overrides Sub WriteString(ByVal str As MstsString)
-        WriteText(" " & Quoted(str.value))
+        WriteValue(Quoted(str.value))
     End Sub
 
 End Class

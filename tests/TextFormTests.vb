@@ -1,0 +1,310 @@
+Public Class TextFormTests
+
+    <Fact>
+    Public Sub RouteFileLoadsSavesAndLoadsBack()
+        Dim folder As String = NewFolder()
+        Dim file As String = WriteUnicode(folder, "lakeside.trk",
+            "SIMISA@@@@@@@@@@JINX0r0t______", "",
+            "Tr_RouteFile (",
+            vbTab & "RouteID ( Lakeside )",
+            vbTab & "Name ( ""Lakeside Line"" )",
+            vbTab & "Description ( ""Along the lake, then "" + ""up the hill."" )",
+            vbTab & "FileName ( lakeside )",
+            vbTab & "Electrified ( 00000001 )",
+            vbTab & "OverheadWireHeight ( 6.1 )",
+            vbTab & "SpeedLimit ( 44.704 )",
+            vbTab & "Environment (",
+            vbTab & vbTab & "SpringClear ( sun.env )",
+            vbTab & vbTab & "WinterSnow ( snow.env )",
+            vbTab & ")",
+            vbTab & "RouteStart ( -6131 14888 -211.5 442.25 )",
+            vbTab & "MilepostUnitsKilometers ( )",
+            ")")
+        Dim route As New RouteFile
+        route.LoadUnicode(file)
+        Assert.Equal("lakeside", route.GetFileName)
+        Dim saved As String = Path.Combine(folder, "saved.trk")
+        route.SaveUnicode(saved)
+        Assert.StartsWith(ChrW(&HFEFF) & "SIMISA@@@@@@@@@@JINX0r0t______" & vbCrLf, System.IO.File.ReadAllText(saved, System.Text.Encoding.Unicode))
+
+        Dim back As New RouteFile
+        back.LoadUnicode(saved)
+        Dim r As MstsRouteFile = back.Tr_RouteFile
+        Assert.Equal("Lakeside", r.RouteId.Id.value)
+        Assert.Equal("Lakeside Line", r.RouteName.RouteName.value)
+        Assert.Equal("Along the lake, then up the hill.", r.Description.Description.value)
+        Assert.Equal(1UI, r.Electrified.Flags.value)
+        Assert.Equal(6.1F, r.OverheadWireHeight.Height.value)
+        Assert.Equal(44.704F, r.SpeedLimit.Limit.value)
+        Assert.Equal("sun.env", r.Environment.SpringClear.EnvFile.value)
+        Assert.Equal("snow.env", r.Environment.WinterSnow.EnvFile.value)
+        Assert.Equal(-6131, r.RouteStart.TileX.value)
+        Assert.Equal(442.25F, r.RouteStart.Y.value)
+        Assert.Equal("lakeside", back.GetFileName)
+    End Sub
+
+    <Fact>
+    Public Sub ShapeDataLoadsSavesAndLoadsBack()
+        Dim folder As String = NewFolder()
+        Dim file As String = WriteUnicode(folder, "oak.sd",
+            "SIMISA@@@@@@@@@@JINX0t0t______", "",
+            "shape ( oak.s",
+            vbTab & "ESD_Detail_Level ( 2 )",
+            vbTab & "ESD_Alternative_Texture ( 1 )",
+            vbTab & "ESD_No_Visual_Obstruction ( )",
+            ")")
+        Dim data As New ShapeDataFile("")
+        data.LoadUnicode(file)
+        Assert.Equal("oak.s", data.GetFileName)
+        Dim saved As String = Path.Combine(folder, "saved.sd")
+        data.SaveUnicode(saved)
+        Dim text As String = System.IO.File.ReadAllText(saved, System.Text.Encoding.Unicode)
+        Assert.Contains("ESD_Detail_Level ( 2 )", text)
+        Assert.Contains("ESD_Alternative_Texture ( 1 )", text)
+
+        Dim back As New ShapeDataFile("")
+        back.LoadUnicode(saved)
+        Assert.Equal("oak.s", back.GetFileName)
+        Dim again As String = Path.Combine(folder, "again.sd")
+        back.SaveUnicode(again)
+        Assert.Equal(text, System.IO.File.ReadAllText(again, System.Text.Encoding.Unicode))
+    End Sub
+
+    <Fact>
+    Public Sub AliasesLoadFromAFolderAndSaveBack()
+        Dim folder As String = NewFolder()
+        WriteUnicode(folder, "trees.aliases",
+            "aliases trees (",
+            vbTab & "title ( ""Tree shapes"" )",
+            vbTab & "subfolder ( flora )",
+            vbTab & "alias ( Oak oak_summer )",
+            vbTab & "alias ( pine.s pine_2.s )",
+            ")")
+        WriteUnicode(folder, "signs.aliases",
+            "aliases signs (",
+            vbTab & "alias ( stop stop_sign )",
+            ")")
+        Dim all As New Aliases
+        all.Load(folder)
+        Assert.Equal(2, all.fList.Count)
+        Assert.True(all.checkAliasExists("trees", "OAK.s"))
+        Assert.True(all.checkAliasExists("trees", "pine.s"))
+        Assert.False(all.checkAliasExists("trees", "stop.s"))
+        Assert.True(all.checkAliasExists("signs", "stop.s"))
+
+        Dim trees As AliasesFile = all.fList("trees")
+        Assert.Equal("Tree shapes", trees.aliases.Title.Title.value)
+        Dim saved As String = Path.Combine(folder, "saved.txt")
+        trees.SaveUnicode(saved)
+        Dim back As New AliasesFile
+        back.Load(saved)
+        Assert.Equal("trees", back.aliases.Tag)
+        Assert.Equal("flora", back.aliases.SubFolder.Folder.value)
+        Assert.Equal("oak_summer.s", back.aliases.Items("oak.s").AliasName.value)
+        Assert.Equal(2, back.aliases.Items.Count)
+    End Sub
+
+    <Fact>
+    Public Sub TextureLoadsFromTextAndCompressedBinary()
+        Dim folder As String = NewFolder()
+        Dim file As String = WriteUnicode(folder, "plain.ace", "SIMISA@@@@@@@@@@JINX0s1t______", "", "texture (", ")")
+        Dim ace As New AceFile
+        ace.Load(file)
+        Assert.False(ace.texture.IsNull)
+        Dim text As String = Path.Combine(folder, "text.ace")
+        Dim binary As String = Path.Combine(folder, "binary.ace")
+        ace.SaveUnicode(text)
+        ace.SaveBinary(binary)
+        Assert.Equal("SIMISA@F", System.Text.Encoding.ASCII.GetString(System.IO.File.ReadAllBytes(binary), 0, 8))
+
+        Dim fromText As New AceFile
+        fromText.Load(text)
+        Assert.False(fromText.texture.IsNull)
+        Assert.Equal("texture", fromText.texture.Name)
+        Dim fromBinary As New AceFile
+        fromBinary.Load(binary)
+        Assert.False(fromBinary.texture.IsNull)
+        Assert.Equal("texture", fromBinary.texture.Name)
+    End Sub
+
+    <Fact>
+    Public Sub ShapeLoadsFromTextAndSavesAsTextAndCompressedBinary()
+        Dim folder As String = NewFolder()
+        Dim t As String = vbTab
+        Dim file As String = WriteUnicode(folder, "small.s",
+            "SIMISA@@@@@@@@@@JINX0s1t______", "",
+            "shape (",
+            t & "shape_header ( 00000000 00000000 )",
+            t & "volumes ( 1",
+            t & t & "vol_sphere (",
+            t & t & t & "vector ( 0.5 0.5 0 ) 1.5",
+            t & t & ")",
+            t & ")",
+            t & "shader_names ( 1",
+            t & t & "named_shader ( TexDiff )",
+            t & ")",
+            t & "texture_filter_names ( 1",
+            t & t & "named_filter_mode ( MipLinear )",
+            t & ")",
+            t & "points ( 3",
+            t & t & "point ( 0 0 0 )",
+            t & t & "point ( 1 0 0 )",
+            t & t & "point ( 0 1 0 )",
+            t & ")",
+            t & "uv_points ( 3",
+            t & t & "uv_point ( 0 0 )",
+            t & t & "uv_point ( 1 0 )",
+            t & t & "uv_point ( 0 1 )",
+            t & ")",
+            t & "normals ( 1",
+            t & t & "vector ( 0 0 -1 )",
+            t & ")",
+            t & "sort_vectors ( 1",
+            t & t & "vector ( 0.5 0.5 0 )",
+            t & ")",
+            t & "colours ( 0 )",
+            t & "matrices ( 1",
+            t & t & "matrix MAIN ( 1 0 0 0 1 0 0 0 1 0 0.25 0 )",
+            t & ")",
+            t & "images ( 1",
+            t & t & "image ( rail.ace )",
+            t & ")",
+            t & "textures ( 1",
+            t & t & "texture ( 0 0 -3 ff000000 )",
+            t & ")",
+            t & "light_materials ( 0 )",
+            t & "light_model_cfgs ( 1",
+            t & t & "light_model_cfg ( 00000000",
+            t & t & t & "uv_ops ( 1",
+            t & t & t & t & "uv_op_copy ( 1 0 )",
+            t & t & t & ")",
+            t & t & ")",
+            t & ")",
+            t & "vtx_states ( 1",
+            t & t & "vtx_state ( 00000000 0 -5 0 00000002 )",
+            t & ")",
+            t & "prim_states ( 1",
+            t & t & "prim_state Rail ( 00000000 0",
+            t & t & t & "tex_idxs ( 1 0 ) 0 0 1 0 1",
+            t & t & ")",
+            t & ")",
+            t & "lod_controls ( 1",
+            t & t & "lod_control (",
+            t & t & t & "distance_levels_header ( 0 )",
+            t & t & t & "distance_levels ( 1",
+            t & t & t & t & "distance_level (",
+            t & t & t & t & t & "distance_level_header (",
+            t & t & t & t & t & t & "dlevel_selection ( 2000 )",
+            t & t & t & t & t & t & "hierarchy ( 1 -1 )",
+            t & t & t & t & t & ")",
+            t & t & t & t & t & "sub_objects ( 1",
+            t & t & t & t & t & t & "sub_object (",
+            t & t & t & t & t & t & t & "sub_object_header ( 00000400 -1 -1 000001d2 000001c4",
+            t & t & t & t & t & t & t & t & "geometry_info ( 1 1 0 3 0 0 1 0 0 0",
+            t & t & t & t & t & t & t & t & t & "geometry_nodes ( 1",
+            t & t & t & t & t & t & t & t & t & t & "geometry_node ( 1 0 1 0 0",
+            t & t & t & t & t & t & t & t & t & t & t & "cullable_prims ( 1 1 3 )",
+            t & t & t & t & t & t & t & t & t & t & ")",
+            t & t & t & t & t & t & t & t & t & ")",
+            t & t & t & t & t & t & t & t & t & "geometry_node_map ( 1 0 )",
+            t & t & t & t & t & t & t & t & ")",
+            t & t & t & t & t & t & t & t & "subobject_shaders ( 1 0 )",
+            t & t & t & t & t & t & t & t & "subobject_light_cfgs ( 1 0 ) 0",
+            t & t & t & t & t & t & t & ")",
+            t & t & t & t & t & t & t & "vertices ( 3",
+            t & t & t & t & t & t & t & t & "vertex ( 00000000 0 0 ffffffff ff000000",
+            t & t & t & t & t & t & t & t & t & "vertex_uvs ( 1 0 )",
+            t & t & t & t & t & t & t & t & ")",
+            t & t & t & t & t & t & t & t & "vertex ( 00000000 1 0 ffffffff ff000000",
+            t & t & t & t & t & t & t & t & t & "vertex_uvs ( 1 1 )",
+            t & t & t & t & t & t & t & t & ")",
+            t & t & t & t & t & t & t & t & "vertex ( 00000000 2 0 ffffffff ff000000",
+            t & t & t & t & t & t & t & t & t & "vertex_uvs ( 1 2 )",
+            t & t & t & t & t & t & t & t & ")",
+            t & t & t & t & t & t & t & ")",
+            t & t & t & t & t & t & t & "vertex_sets ( 1",
+            t & t & t & t & t & t & t & t & "vertex_set ( 0 0 3 )",
+            t & t & t & t & t & t & t & ")",
+            t & t & t & t & t & t & t & "primitives ( 2",
+            t & t & t & t & t & t & t & t & "prim_state_idx ( 0 )",
+            t & t & t & t & t & t & t & t & "indexed_trilist (",
+            t & t & t & t & t & t & t & t & t & "vertex_idxs ( 3 0 1 2 )",
+            t & t & t & t & t & t & t & t & t & "normal_idxs ( 1 0 3 )",
+            t & t & t & t & t & t & t & t & t & "flags ( 1 00000000 )",
+            t & t & t & t & t & t & t & t & ")",
+            t & t & t & t & t & t & t & ")",
+            t & t & t & t & t & t & ")",
+            t & t & t & t & t & ")",
+            t & t & t & t & ")",
+            t & t & t & ")",
+            t & t & ")",
+            t & ")",
+            ")")
+        Dim shape As New ShapeFile
+        shape.Load(file)
+        CheckSmallShape(shape.shape)
+        Dim text As String = Path.Combine(folder, "text.s")
+        Dim binary As String = Path.Combine(folder, "binary.s")
+        shape.SaveUnicode(text)
+        shape.SaveBinary(binary)
+
+        Dim fromText As New ShapeFile
+        fromText.Load(text)
+        CheckSmallShape(fromText.shape)
+        Dim fromBinary As New ShapeFile
+        fromBinary.Load(binary)
+        CheckSmallShape(fromBinary.shape)
+        Dim again As String = Path.Combine(folder, "again.s")
+        fromBinary.SaveUnicode(again)
+        Assert.Equal(System.IO.File.ReadAllText(text), System.IO.File.ReadAllText(again))
+    End Sub
+
+    Private Shared Sub CheckSmallShape(ByVal shape As MstsShape)
+        Assert.Equal(3, shape.points.pointList.Count)
+        Assert.Equal(1.0F, shape.points.pointList(1).x.value)
+        Assert.Equal(3, shape.uv_points.uv_point.Count)
+        Assert.Equal(-1.0F, shape.normals.vector(0).z.value)
+        Assert.Equal("MAIN", shape.matrices.matrix(0).Tag)
+        Assert.Equal(0.25F, shape.matrices.matrix(0).m42.value)
+        Assert.Equal("rail.ace", shape.images.image(0).image_name.value)
+        Assert.Equal(-3.0F, shape.textures.texture(0).mipMapLODBias.value)
+        Assert.Equal(&HFF000000UI, shape.textures.texture(0).borderColour.value)
+        Assert.Equal("Rail", shape.prim_states.prim_state(0).Tag)
+        Assert.Equal(1UI, shape.prim_states.prim_state(0).alphaTestMode.value)
+        Assert.Equal(1.5F, shape.volumes.volSpheres(0).radius.value)
+        Dim level = shape.lod_controls.lod_control(0).distance_levels.distance_level.Values.Single
+        Assert.Equal(2000.0F, level.distance_level_header.dlevel_selection.distance.value)
+        Dim subObject = level.sub_objects.sub_object.Values.Single
+        Assert.Equal(&H400UI, subObject.sub_object_header.flags.value)
+        Assert.Equal(3, subObject.vertices.vertex.Count)
+        Assert.Equal(2UI, subObject.vertices.vertex(2).pointIdx.value)
+        Assert.Equal({2UI}, subObject.vertices.vertex(2).vertex_uvs.uvIdxs.Select(Function(i) i.value).ToArray)
+        Assert.Equal({0UI}, subObject.sub_object_header.subobject_light_cfgs.lightCfgIdxs.Select(Function(i) i.value).ToArray)
+        Dim trilist = subObject.primitives.prim_item(0).indexed_trilist
+        Assert.Equal({0UI, 1UI, 2UI}, trilist.vertex_idxs.idxs.Select(Function(i) i.value).ToArray)
+    End Sub
+
+    <Fact>
+    Public Sub UnexpectedChildIsRecordedOnceAndLoadingStops()
+        Dim folder As String = NewFolder()
+        Dim file As String = WriteUnicode(folder, "odd.trk",
+            "SIMISA@@@@@@@@@@JINX0r0t______", "",
+            "Tr_RouteFile (",
+            vbTab & "RouteID ( Odd )",
+            vbTab & "Environment (",
+            vbTab & vbTab & "AutumnFog ( fog.env )",
+            vbTab & ")",
+            vbTab & "Era ( 2 )",
+            ")")
+        Dim stream As New MstsUniReader
+        stream.OpenRead(file, "r"c, "0"c)
+        Dim route As New MstsRouteFile
+        stream.ReadParameter(stream.PeekStart, route)
+        Assert.Equal("Odd", route.RouteId.Id.value)
+        Assert.Equal(0UI, route.Era.Era.value)
+        Dim only As PackageErrors.PackageError = Assert.Single(stream.errors.errorList)
+        Assert.Contains("Unexpected child 'AutumnFog' for parameter 'Environment'", only.getText)
+        Assert.Contains("File:" & file, only.getText)
+    End Sub
+
+End Class
