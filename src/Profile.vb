@@ -1752,19 +1752,19 @@ Public Class Profile
                         Me.Material.SetPresent()
                     End If
 
-                    If (AtStart.IsNull) Then
+                    If AtStart.IsNull And Not es.AtStart.IsNull Then
                         Me.AtStart.SetPresent()
                     End If
 
-                    If (AtEnd.IsNull) Then
+                    If AtEnd.IsNull And Not es.AtEnd.IsNull Then
                         Me.AtEnd.SetPresent()
                     End If
 
-                    If (MirrorX.IsNull) Then
+                    If MirrorX.IsNull And Not es.MirrorX.IsNull Then
                         Me.MirrorX.SetPresent()
                     End If
 
-                    If (MirrorZ.IsNull) Then
+                    If MirrorZ.IsNull And Not es.MirrorZ.IsNull Then
                         Me.MirrorZ.SetPresent()
                     End If
 
@@ -3097,7 +3097,7 @@ Public Class Profile
                         Origin.X.value = lo.Origin.X.value
                         Origin.Y.value = lo.Origin.Y.value
                         Origin.Z.value = lo.Origin.Z.value
-                        SubObjectId.SetPresent()
+                        Origin.SetPresent()
                     Else
                         ' already present so do not inherit
                     End If

@@ -207,7 +207,7 @@ Public Class PackageFile
       prof.Title.SetPresent()
       prof.Description.SetPresent()
       prof.Description.Description.value = "Converted from v0.62 binary package."
-      If dpp.head.gauge.IsNull Then
+      If Not dpp.head.gauge.IsNull Then
         prof.Gauge.Gauge.value = dpp.head.gauge.gauge.value
         prof.Gauge.SetPresent()
       End If

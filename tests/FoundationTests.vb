@@ -94,27 +94,20 @@ Public Class FoundationTests
     End Sub
 
     ''' <summary>
-    ''' A binary block as DynCertReader reads it: id, length, an empty tag, then the content.
+    ''' A string as DynCertReader reads it: the number of characters, then two bytes each.
     ''' </summary>
-    Private Shared Function CertBlock(ByVal id As UInteger, ByVal content() As Byte) As Byte()
-        Return BitConverter.GetBytes(id).Concat(BitConverter.GetBytes(CUInt(content.Length + 1))).Concat({CByte(0)}).Concat(content).ToArray
-    End Function
-
     Private Shared Function CertString(ByVal id As UInteger, ByVal text As String) As Byte()
-        Return CertBlock(id, BitConverter.GetBytes(CUInt(text.Length)).Concat(System.Text.Encoding.Unicode.GetBytes(text)).ToArray)
+        Return Block(id, BitConverter.GetBytes(CUInt(text.Length)), System.Text.Encoding.Unicode.GetBytes(text))
     End Function
 
     <Fact>
     Public Sub CertificateLoadsKeyOwnerAndEmail()
-        Dim payload() As Byte = CertBlock(1, CertString(2, "K-1234").Concat(CertString(3, "Ann Smith")).Concat(CertString(4, "ann@example.org")).ToArray)
-        Dim packed() As Byte = payload.ToArray
-        Dim compressor As New Zlib
-        compressor.CompressBytes(packed, Nothing)
+        Dim payload() As Byte = Block(1, CertString(2, "K-1234"), CertString(3, "Ann Smith"), CertString(4, "ann@example.org"))
         Dim md5() As Byte = Enumerable.Range(0, 16).Select(Function(i) CByte(i * 17)).ToArray
         Dim header(15) As Byte
         BitConverter.GetBytes(CUInt(payload.Length)).CopyTo(header, 8)
         Dim file As String = Path.Combine(NewFolder(), "owner.cert")
-        System.IO.File.WriteAllBytes(file, header.Concat(packed).Concat(md5).ToArray)
+        System.IO.File.WriteAllBytes(file, header.Concat(Packed(payload)).Concat(md5).ToArray)
 
         Dim cert As New certFile
         cert.Load(file)

@@ -1,0 +1,230 @@
+Public Class ProfileTests
+
+    Private Const Sample As String = "sample.profile"
+
+    ''' <summary>
+    ''' A second package: base and steep inherit within it, cross inherits the sample's plain.
+    ''' </summary>
+    Private Shared ReadOnly HillPackage() As String = {
+        "package hill (",
+        vbTab & "title ( Hills )",
+        vbTab & "profile base (",
+        vbTab & vbTab & "title ( Base )",
+        vbTab & vbTab & "detail_levels (",
+        vbTab & vbTab & vbTab & "detail_level near (",
+        vbTab & vbTab & vbTab & vbTab & "detail_distance ( 200 )",
+        vbTab & vbTab & vbTab & vbTab & "detail_quality ( 100 )",
+        vbTab & vbTab & vbTab & vbTab & "object track ( origin ( 0 0.5 0 ) part ( bed ) )",
+        vbTab & vbTab & vbTab & ")",
+        vbTab & vbTab & ")",
+        vbTab & ")",
+        vbTab & "profile steep ( inherits ( base ) title ( Steep ) )",
+        vbTab & "profile cross (",
+        vbTab & vbTab & "inherits ( sample.plain )",
+        vbTab & vbTab & "title ( ""Across packages"" )",
+        vbTab & vbTab & "materials ( material rail ( image ( rusty.ace ) ) )",
+        vbTab & ")",
+        ")"}
+
+    Private Shared Function DppString(ByVal id As UInteger, ByVal text As String) As Byte()
+        Dim chars() As Byte = System.Text.Encoding.Unicode.GetBytes(text)
+        Return Block(id, BitConverter.GetBytes(CUInt(chars.Length)), chars)
+    End Function
+
+    Private Shared Function DppVertex(ByVal x As Single, ByVal y As Single, ByVal u As Single, ByVal isBreak As Boolean) As Byte()
+        Dim uv() As Byte = Block(44, Block(45, BitConverter.GetBytes(u), BitConverter.GetBytes(0.5F)))
+        Return Block(43, BitConverter.GetBytes(x), BitConverter.GetBytes(y), BitConverter.GetBytes(0.0F), uv, If(isBreak, Block(31, {CByte(1)}), {}))
+    End Function
+
+    Private Shared Function DppObject(ByVal title As String, ByVal parent As String, ByVal part As String) As Byte()
+        Dim origin() As Byte = Block(55, {0.0F, 1.0F, 0.0F, 0.0F}.SelectMany(Function(f) BitConverter.GetBytes(f)).ToArray)
+        Return Block(52, DppString(4, title), DppString(53, parent), origin, Block(56, BitConverter.GetBytes(1UI), Block(57, DppString(4, part))))
+    End Function
+
+    ''' <summary>
+    ''' An older package as MstsDppReader reads it, compressed after a 16-byte FF FE header that
+    ''' holds its length at offset 8, with 4 bytes after the data. Returns the uncompressed data.
+    ''' </summary>
+    Private Shared Function WriteDpp(ByVal file As String) As Byte()
+        Dim head() As Byte = Block(2, DppString(3, "old"), DppString(4, "Old track"), DppString(5, "old@example.org"), DppString(7, "http://example.org/old"), Block(8, BitConverter.GetBytes(1.435F)))
+        Dim material() As Byte = Block(15, BitConverter.GetBytes(1UI), Block(18, DppString(4, "rail"), DppString(19, "TexDiff"), DppString(20, "MipLinear"), DppString(21, "rail.ace"), Block(22, BitConverter.GetBytes(-6))))
+        Dim vertices() As Byte = Block(42, BitConverter.GetBytes(3UI), DppVertex(-0.8F, 0.2F, 0, False), DppVertex(-0.7F, 0.2F, 1, True), DppVertex(0.7F, 0.2F, 0, False))
+        Dim extrusion() As Byte = Block(30, DppString(4, "left"), DppString(18, "rail"), Block(38, BitConverter.GetBytes(1.0F)), Block(39, BitConverter.GetBytes(2.0F)), vertices)
+        Dim parts() As Byte = Block(16, BitConverter.GetBytes(1UI), Block(26, DppString(4, "rails"), Block(29, BitConverter.GetBytes(1UI), extrusion)))
+        Dim objects() As Byte = Block(51, BitConverter.GetBytes(2UI), DppObject("track", "", "rails"), DppObject("left_rail", "track", "rails"))
+        Dim levels() As Byte = Block(17, BitConverter.GetBytes(1UI), Block(58, DppString(4, "near"), Block(59, BitConverter.GetBytes(250.0F)), Block(60, {CByte(100)}), objects))
+        Dim profile() As Byte = Block(13, DppString(3, "classic"), DppString(4, "Classic"), material, parts, levels)
+        Dim data() As Byte = Block(1, head, Block(12, BitConverter.GetBytes(1UI), profile))
+        Dim header(15) As Byte
+        header(0) = &HFF : header(1) = &HFE
+        BitConverter.GetBytes(CUInt(data.Length)).CopyTo(header, 8)
+        System.IO.File.WriteAllBytes(file, header.Concat(Packed(data)).Concat({CByte(0), CByte(0), CByte(0), CByte(0)}).ToArray)
+        Return data
+    End Function
+
+    <Fact>
+    Public Sub FolderOfTextBinaryAndLegacyPackagesBuildsInheritance()
+        Dim folder As String = NewFolder()
+        System.IO.File.Copy(Sample, Path.Combine(folder, Sample))
+        Dim hill As New PackageFile
+        hill.Load(WriteUnicode(NewFolder(), "hill.profile", HillPackage))
+        hill.SaveBinary(Path.Combine(folder, "hill.profile"))
+        WriteDpp(Path.Combine(folder, "old.dpp"))
+
+        Dim packages As New ProfilePackages
+        packages.Load(folder)
+        Assert.Equal(3, packages.NumBuilt)
+        Assert.True(packages.isBuilt)
+        Assert.True(packages.GetPackageById("hill").IsBinary)
+        Assert.Equal("Classic", packages.GetProfileByRef("old.classic").Title.Title.value)
+        Assert.Null(packages.GetProfileByRef("sample"))
+
+        Dim wide As Profile = packages.GetProfileByRef("sample.wide")
+        Assert.True(wide.IsBuilt)
+        Assert.Equal("ballast_wide.ace", wide.Materials.Material("ballast").Image.ImageName.value)
+        Assert.Equal("TexDiff", wide.Materials.Material("ballast").Shader.ShaderName.value)
+        Assert.Equal("OptSpecular25", wide.Materials.Material("rail").Lighting.LightingMode.value)
+        Assert.Equal(3, wide.Parts.Part("rails").Extrusion("left").Vertices(0).Vertex.Count)
+        Dim cap As Profile.PartEndShape = wide.Parts.Part("bed").EndShape("cap")
+        Assert.False(cap.AtStart.IsNull)
+        Assert.True(cap.MirrorX.IsNull)
+        Assert.Equal({"near", "far"}, wide.Lods.Lod.Keys.ToArray)
+        Assert.Equal(50UI, wide.Lods.Lod("far").Quality.perc.value)
+
+        Dim steep As Profile = packages.GetProfileByRef("hill.steep")
+        Assert.True(steep.IsBuilt)
+        Dim track As Profile.LodObject = steep.Lods.Lod("near").LodObject
+        Assert.False(track.Origin.IsNull)
+        Assert.Equal(0.5F, track.Origin.Y.value)
+
+        Dim cross As Profile = packages.GetProfileByRef("hill.cross")
+        Assert.True(cross.IsBuilt)
+        Assert.Equal("rusty.ace", cross.Materials.Material("rail").Image.ImageName.value)
+        Assert.Equal("MipLinear", cross.Materials.Material("rail").Filter.FilterName.value)
+        Assert.Equal(4, cross.Parts.Part("bed").Extrusion("ballast").Vertices(0).Vertex.Count)
+        Assert.Equal(1500.0F, cross.Lods.Lod("far").Distance.distance.value)
+    End Sub
+
+    <Fact>
+    Public Sub InheritingFromAProtectedPackageIsRefused()
+        Dim folder As String = NewFolder()
+        WriteUnicode(folder, "locked.profile", "package locked (", "protect ( )", "profile base ( title ( Base ) )", ")")
+        WriteUnicode(folder, "user.profile", "package user (", "profile copy ( inherits ( locked.base ) title ( Copy ) )", ")")
+        Dim packages As New ProfilePackages
+        ' The refusal is reported with MsgBox, which throws where there is no display.
+        Dim report As Exception = Assert.ThrowsAny(Of Exception)(Sub() packages.Load(folder))
+        Assert.Contains("MsgBox", report.StackTrace)
+        Assert.True(packages.GetProfileByRef("locked.base").IsBuilt)
+        Assert.False(packages.GetProfileByRef("user.copy").IsBuilt)
+        Assert.Equal(1, packages.NumBuilt)
+    End Sub
+
+    <Fact>
+    Public Sub PackageSavesAsTextAndBinaryAndLoadsBackTheSame()
+        Dim folder As String = NewFolder()
+        Dim text As New PackageFile
+        Assert.Equal("UT", text.GetFileType(Sample))
+        Dim original As String = text.package.WriteToText()
+        Assert.Contains("profile wide (", original)
+        Dim plain As String = text.package.WriteToText("plain")
+        Assert.StartsWith(ChrW(&HFEFF) & vbCrLf & "profile plain (", plain)
+        Assert.DoesNotContain("wide", plain)
+
+        text.SaveUnicode(Path.Combine(folder, "text.profile"))
+        text.SaveBinary(Path.Combine(folder, "binary.profile"))
+        Dim binary As New PackageFile
+        Assert.Equal("CB", binary.GetFileType(Path.Combine(folder, "binary.profile")))
+        binary.Load(Path.Combine(folder, "binary.profile"))
+        Assert.True(binary.IsBinary)
+        Assert.Equal(original, binary.package.WriteToText())
+        Dim again As New PackageFile
+        again.Load(Path.Combine(folder, "text.profile"))
+        Assert.Equal(original, again.package.WriteToText())
+    End Sub
+
+    <Fact>
+    Public Sub LegacyPackageConvertsToAProfilePackage()
+        Dim file As String = Path.Combine(NewFolder(), "old.dpp")
+        Dim data() As Byte = WriteDpp(file)
+        Dim legacy As New PackageFile
+        legacy.LoadDpp(file)
+        Assert.Equal(data, System.IO.File.ReadAllBytes(file & ".bin"))
+        Assert.Contains("Old track", System.IO.File.ReadAllText(file & ".txt", System.Text.Encoding.Unicode))
+
+        Dim package As ProfilePackage = legacy.package
+        Assert.Equal("old", package.Tag)
+        Assert.Equal("Old track", package.title.title.value)
+        Assert.Equal("old@example.org", package.ownerEmail.email.value)
+        Assert.Equal("http://example.org/old", package.url.url.value)
+        Dim classic As Profile = package.GetProfileById("classic")
+        Assert.Equal("Classic", classic.Title.Title.value)
+        Assert.Equal(1.435F, Single.Parse(classic.Gauge.Gauge.value))
+        Dim rail As Profile.ProfileMaterial = classic.Materials.Material("rail")
+        Assert.Equal("rail.ace", rail.Image.ImageName.value)
+        Assert.Equal("MipLinear", rail.Filter.FilterName.value)
+        Assert.Equal("-6", rail.Lighting.LightingMode.value)
+        Dim left As Profile.PartExtrusion = classic.Parts.Part("rails").Extrusion("left")
+        Assert.Equal("rail", left.Material.MatName.value)
+        Assert.Equal(2.0F, left.VScale.Length.value)
+        ' The break ends the first run of vertices after the second one.
+        Assert.Equal({2, 1}, left.Vertices.Select(Function(v) v.Vertex.Count).ToArray)
+        Assert.Equal(0.7F, left.Vertices(1).Vertex(0).X)
+        Assert.Equal(0.5F, left.Vertices(0).Vertex(1).V)
+        Dim near As Profile.ProfileDetailLevel = classic.Lods.Lod("near")
+        Assert.Equal(250.0F, near.Distance.distance.value)
+        Assert.Equal(100UI, near.Quality.perc.value)
+        Assert.Equal("track", near.LodObject.Tag)
+        Assert.Equal(1.0F, near.LodObject.Origin.Y.value)
+        Assert.Equal("rails", near.LodObject.c("left_rail").Part.Single.PartName.value)
+    End Sub
+
+    <Fact>
+    Public Sub ShapeIsGeneratedAlongAStraightAndACurve()
+        Dim folder As String = NewFolder()
+        System.IO.File.Copy(Sample, Path.Combine(folder, Sample))
+        Dim packages As New ProfilePackages
+        packages.Load(folder)
+        Dim trackPath As New DynTrackPath
+        trackPath.AddStraight(20)
+        trackPath.AddCurve(100, 10)
+        Dim generator As New ShapeGenerator
+        Dim generated As ShapeFile = generator.GenerateShape(packages.GetProfileByRef("sample.plain"), trackPath, "sample.plain")
+        CheckTrackShape(generated.shape)
+
+        generated.SaveUnicode(Path.Combine(folder, "track-text.s"))
+        generated.SaveBinary(Path.Combine(folder, "track.s"))
+        For Each name As String In {"track-text.s", "track.s"}
+            Dim written As New ShapeFile
+            written.Load(Path.Combine(folder, name))
+            CheckTrackShape(written.shape)
+            Assert.Equal(generated.shape.points.pointList.Count, written.shape.points.pointList.Count)
+        Next
+    End Sub
+
+    Private Shared Sub CheckTrackShape(ByVal shape As MstsShape)
+        Dim levels = shape.lod_controls.lod_control(0).distance_levels.distance_level.Values
+        ' The first level gains half the path length, rounded: 300 + 37 \ 2.
+        Assert.Equal({318.0F, 1500.0F}, levels.Select(Function(l) l.distance_level_header.dlevel_selection.distance.value).ToArray)
+        ' Near: rails 4 + 10 segments of 2 strips, ballast 2 + 5 of 3 strips, a cap at each end.
+        ' Far at half quality: ballast 1 + 2 segments, and the caps.
+        Assert.Equal({158, 22}, levels.Select(Function(l) l.sub_objects.sub_object.Values.Sum(Function(s) CInt(s.primitives.VertexCount))).ToArray)
+        Assert.Equal({1, 1}, levels.Select(Function(l) l.sub_objects.sub_object.Count).ToArray)
+        Assert.Equal("sample.plain.track", shape.matrices.matrix.Single.Tag)
+        Assert.Equal({"rail.ace", "ballast.ace"}, shape.images.image.Select(Function(i) i.image_name.value).ToArray)
+
+        Dim points = shape.points.pointList
+        Assert.Contains(points, Function(p) p.x.value = -0.79F And p.y.value = 0.2F And p.z.value = 0)
+        ' The ballast's left edge at the end of the curve: 98 m from its centre, turned 10 degrees.
+        Dim endX As Double = -100 + 98 * Math.Cos(Math.PI / 18)
+        Dim endZ As Double = 20 + 98 * Math.Sin(Math.PI / 18)
+        Assert.Contains(points, Function(p) Math.Abs(p.x.value - endX) < 0.001 And p.y.value = 0 And Math.Abs(p.z.value - endZ) < 0.001)
+        Dim sphere = shape.volumes.volSpheres(0)
+        For Each p In points
+            Dim dx As Double = p.x.value - sphere.vector.x.value
+            Dim dy As Double = p.y.value - sphere.vector.y.value
+            Dim dz As Double = p.z.value - sphere.vector.z.value
+            Assert.True(Math.Sqrt(dx * dx + dy * dy + dz * dz) <= sphere.radius.value)
+        Next
+    End Sub
+
+End Class
