@@ -254,6 +254,14 @@ Public Class TextFormTests
         Dim fromBinary As New ShapeFile
         fromBinary.Load(binary)
         CheckSmallShape(fromBinary.shape)
+        ' The binary form without compression, as SaveBinary writes it before Compress.
+        Dim plainWriter As New MstsBinWriter
+        plainWriter.WriteHeader("s"c, "1"c)
+        plainWriter.WriteParameter(shape.shape)
+        plainWriter.WriteToFile(Path.Combine(folder, "plain.s"))
+        Dim fromPlain As New ShapeFile
+        fromPlain.Load(Path.Combine(folder, "plain.s"))
+        CheckSmallShape(fromPlain.shape)
         Dim again As String = Path.Combine(folder, "again.s")
         fromBinary.SaveUnicode(again)
         Assert.Equal(System.IO.File.ReadAllText(text), System.IO.File.ReadAllText(again))
