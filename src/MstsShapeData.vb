@@ -35,6 +35,9 @@ Public Class MstsShapeData
                     ESDAlternativeTexture.ReadFromStream(s, stream)
                 Case "ESD_No_Visual_Obstruction"
                     ESDNoVisualObstruction.ReadFromStream(s, stream)
+                Case Else
+                    Me.ParserUnexpectedChild(s, stream)
+                    Exit Sub
             End Select
         Loop
     End Sub

@@ -313,6 +313,20 @@ Public Class TextFormTests
         Dim only As PackageErrors.PackageError = Assert.Single(stream.errors.errorList)
         Assert.Contains("Unexpected child 'AutumnFog' for parameter 'Environment'", only.getText)
         Assert.Contains("File:" & file, only.getText)
+
+        ' A shape data file with a block its parser does not know, as many hold.
+        file = WriteUnicode(folder, "box.sd",
+            "SIMISA@@@@@@@@@@JINX0t0t______", "",
+            "shape ( box.s",
+            vbTab & "ESD_Detail_Level ( 1 )",
+            vbTab & "ESD_Bounding_Box ( -1 0 -1 1 2 1 )",
+            ")")
+        stream = New MstsUniReader
+        stream.OpenRead(file, "t"c, "0"c)
+        Dim data As New MstsShapeData("")
+        stream.ReadParameter(stream.PeekStart, data)
+        Assert.Equal("box.s", data.FileName.value)
+        Assert.Contains("Unexpected child 'ESD_Bounding_Box' for parameter 'shape'", Assert.Single(stream.errors.errorList).getText)
     End Sub
 
 End Class
