@@ -160,11 +160,11 @@ Public Class Profile
     ''' <summary>
     ''' Merges the source profile's materials, parts and detail levels into this one. Title,
     ''' description, gauge and protect are not inherited, and nothing happens while the source
-    ''' is unbuilt.
+    ''' is unbuilt or once this profile has been merged.
     ''' </summary>
     Public Sub InheritProfile(ByVal sourceProfile As Profile)
         ' only inherit is source profile is built
-        If (sourceProfile.IsBuilt) Then
+        If (sourceProfile.IsBuilt And Not fBuilt) Then
             ' The source's IsBuilt already requires its materials, parts and detail levels to
             ' be built, so each of these three calls merges rather than skipping.
             Materials.InheritMaterials(sourceProfile.Materials)
@@ -302,7 +302,7 @@ Public Class Profile
         End Function
 
         ''' <summary>
-        ''' Unlike parts and detail levels, this block's own inherits tag counts. While that tag
+        ''' As for parts and detail levels, this block's own inherits tag counts. While that tag
         ''' is present, IsBuilt stays false until InheritMaterials has run, even if every
         ''' material is built.
         ''' </summary>
@@ -361,11 +361,11 @@ Public Class Profile
         ''' <summary>
         ''' Merges the source's materials into this block and marks it built. If the source is
         ''' not built, nothing happens and this block stays unbuilt, so sources must be resolved
-        ''' first.
+        ''' first. A block already merged is not merged again.
         ''' </summary>
         Public Sub InheritMaterials(ByVal mats As ProfileMaterials)
             ' only inherit if source material is built
-            If (mats.IsBuilt) Then
+            If (mats.IsBuilt And Not fBuilt) Then
                 ' A drop on the whole materials block discards every local material, including
                 ' ones the source does not define.
                 If (Drop.IsNull) Then
@@ -437,6 +437,11 @@ Public Class Profile
         Public Part As Dictionary(Of String, ProfilePart) = New Dictionary(Of String, ProfilePart)
         Public Comments As List(Of MstsComment) = New List(Of MstsComment)
 
+        ''' <summary>
+        ''' Set only by InheritParts.
+        ''' </summary>
+        Private fBuilt As Boolean = False
+
         Sub New()
             MyBase.New("parts")
         End Sub
@@ -469,12 +474,12 @@ Public Class Profile
         End Property
 
         ''' <summary>
-        ''' True when every part is built, and this block's own inherits tag is not consulted.
-        ''' An empty table counts as built.
+        ''' True when every part is built and this block's own inherits tag, if any, has been
+        ''' merged by InheritParts. An empty table with no inherits tag counts as built.
         ''' </summary>
         Public ReadOnly Property IsBuilt() As Boolean
             Get
-                Dim fBuilt As Boolean = True
+                Dim fBuilt As Boolean = (Inherit.IsNull Or Me.fBuilt)
                 For Each thisPart As ProfilePart In Part.Values
                     If Not (thisPart.IsBuilt) Then fBuilt = False
                 Next
@@ -528,13 +533,12 @@ Public Class Profile
         End Sub
 
         ''' <summary>
-        ''' Merges the source's parts. Unlike materials, there is no fBuilt here: IsBuilt is
-        ''' derived from the parts, so this block is built once every extrusion, end shape and
-        ''' array in it is built.
+        ''' Merges the source's parts and marks this block merged, as InheritMaterials does. It
+        ''' does nothing while the source is unbuilt or once this block has been merged.
         ''' </summary>
         Public Sub InheritParts(ByVal parts As ProfileParts)
             ' only inherit if source parts is built
-            If (parts.IsBuilt) Then
+            If (parts.IsBuilt And Not fBuilt) Then
                 ' A drop on the whole parts block discards every local part, including ones
                 ' the source does not define.
                 If (Drop.IsNull) Then
@@ -579,6 +583,9 @@ Public Class Profile
                 Else
                     Me.SetAbsent()
                 End If
+
+                ' parts are built
+                fBuilt = True
             End If
         End Sub
     End Class
@@ -1105,6 +1112,11 @@ Public Class Profile
         Public Array As Dictionary(Of String, PartArray) = New Dictionary(Of String, PartArray)
         Public Comments As List(Of MstsComment) = New List(Of MstsComment)
 
+        ''' <summary>
+        ''' Set by InheritPart once its source part is built.
+        ''' </summary>
+        Private fBuilt As Boolean = False
+
         Sub New()
             MyBase.New("part")
         End Sub
@@ -1114,12 +1126,12 @@ Public Class Profile
         End Sub
 
         ''' <summary>
-        ''' True only when every extrusion, end shape and array is built. The part's own
-        ''' inherits tag is not consulted.
+        ''' True only when every extrusion, end shape and array is built, and the part's own
+        ''' inherits tag, if any, has been merged from a built source.
         ''' </summary>
         Public ReadOnly Property IsBuilt() As Boolean
             Get
-                Dim fBuilt As Boolean = True
+                Dim fBuilt As Boolean = (Inherit.IsNull Or Me.fBuilt)
                 For Each thisExtrusion As PartExtrusion In Extrusion.Values
                     If Not (thisExtrusion.IsBuilt) Then fBuilt = False
                 Next
@@ -1222,7 +1234,7 @@ Public Class Profile
         ''' <summary>
         ''' There is no built check here. Each extrusion, end shape and array checks its own
         ''' source element, so a part can end up only partly merged until those sources are
-        ''' built.
+        ''' built, and it counts as merged only once its source part is built.
         ''' </summary>
         Public Sub InheritPart(ByVal prt As ProfilePart)
             Dim thisExtrusion As PartExtrusion
@@ -1295,6 +1307,7 @@ Public Class Profile
                 EndShape.Clear()
                 Array.Clear()
             End If
+            If (prt.IsBuilt) Then fBuilt = True
         End Sub
     End Class
 
@@ -1477,13 +1490,14 @@ Public Class Profile
 
         ''' <summary>
         ''' Fills every absent setting from the source and appends its vertex lists. It does
-        ''' nothing until the source extrusion is built, so sources must be resolved first.
+        ''' nothing until the source extrusion is built, so sources must be resolved first, and
+        ''' nothing once this extrusion has been merged.
         ''' </summary>
         Public Sub InheritExtrusion(ByVal ext As PartExtrusion)
             Dim thisVertices As PartVertices
             Dim newVertices As PartVertices
 
-            If (ext.IsBuilt) Then
+            If (ext.IsBuilt And Not fBuilt) Then
                 ' A dropped extrusion merges nothing but is still marked built. It stays in
                 ' its part with only the fields it was read with.
                 If (Drop.IsNull) Then
@@ -1543,7 +1557,7 @@ Public Class Profile
                             Next
                             ' Inherited lists are appended after the local ones. Example: one
                             ' local vertices block plus two in the source gives three, local
-                            ' first. A second call appends the source's lists again.
+                            ' first.
                             Me.Vertices.Add(newVertices)
                         Next
                     End If
@@ -1742,7 +1756,7 @@ Public Class Profile
             Dim thisVertices As EndShapeVertices
             Dim newVertices As EndShapeVertices
 
-            If (es.IsBuilt) Then
+            If (es.IsBuilt And Not fBuilt) Then
                 If (Drop.IsNull) Then
                     ' not dropped so inherit everything
                     If (Material.IsNull) Then
@@ -1909,7 +1923,7 @@ Public Class Profile
             Dim newVertices As EndShapeVertices
 
             ' inherit from source array if built
-            If (sa.IsBuilt) Then
+            If (sa.IsBuilt And Not fBuilt) Then
                 If (Drop.IsNull) Then
                     ' not dropped so inherit everything
                     If (Material.IsNull) Then
@@ -2591,6 +2605,11 @@ Public Class Profile
         Public Lod As Dictionary(Of String, ProfileDetailLevel) = New Dictionary(Of String, ProfileDetailLevel)
         Public Comments As List(Of MstsComment) = New List(Of MstsComment)
 
+        ''' <summary>
+        ''' Set only by InheritLods.
+        ''' </summary>
+        Private fBuilt As Boolean = False
+
         Sub New()
             MyBase.New("detail_levels")
         End Sub
@@ -2604,12 +2623,12 @@ Public Class Profile
         End Function
 
         ''' <summary>
-        ''' Built only when every level is built. This table's own inherits tag is not
-        ''' consulted, and an empty table counts as built.
+        ''' Built only when every level is built and this table's own inherits tag, if any, has
+        ''' been merged. An empty table with no inherits tag counts as built.
         ''' </summary>
         Public ReadOnly Property IsBuilt() As Boolean
             Get
-                Dim fBuilt As Boolean = True
+                Dim fBuilt As Boolean = (Inherit.IsNull Or Me.fBuilt)
                 For Each thisLod As ProfileDetailLevel In Lod.Values
                     If Not (thisLod.isBuilt) Then
                         fBuilt = False
@@ -2676,11 +2695,12 @@ Public Class Profile
 
         ''' <summary>
         ''' Merges the source's detail levels into this table. If the source table is not built,
-        ''' nothing changes, so resolve the source profile first.
+        ''' nothing changes, so resolve the source profile first. A table already merged is not
+        ''' merged again.
         ''' </summary>
         Public Sub InheritLods(ByVal lods As ProfileDetailLevels)
             ' only inherit if source lods is built
-            If (lods.IsBuilt) Then
+            If (lods.IsBuilt And Not fBuilt) Then
                 ' A drop on the whole table clears every local level, including levels the
                 ' source does not have.
                 If (Drop.IsNull) Then
@@ -2727,6 +2747,8 @@ Public Class Profile
                     Me.SetAbsent()
                 End If
 
+                ' lods are built
+                fBuilt = True
             End If
         End Sub
     End Class
@@ -2864,7 +2886,7 @@ Public Class Profile
         ''' </summary>
         Public Sub InheritLod(ByVal dl As ProfileDetailLevel)
             ' only inherit is source lod is built
-            If (dl.isBuilt) Then
+            If (dl.isBuilt And Not fBuilt) Then
                 ' Through InheritLods this always holds, because dropped levels are removed
                 ' there before InheritLod is called. The check matters only for direct
                 ' callers, and a dropped level stays unbuilt.

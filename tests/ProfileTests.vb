@@ -106,6 +106,41 @@ Public Class ProfileTests
     End Sub
 
     <Fact>
+    Public Sub BlockInheritsAndChainsThatWaitForALaterProfileAreMergedOnce()
+        Dim folder As String = NewFolder()
+        System.IO.File.Copy(Sample, Path.Combine(folder, Sample))
+        Dim kerb As String = "extrusion kerb ( material ( ballast ) vertices ( vertex ( point ( 0 0 ) uv_point ( 0 0 ) ) vertex ( point ( 1 0 ) uv_point ( 1 0 ) ) ) )"
+        WriteUnicode(folder, "depot.profile", "package depot (",
+            "profile shed ( title ( Shed ) materials ( inherits ( sample.plain ) ) parts ( inherits ( sample.plain ) ) detail_levels ( inherits ( sample.plain ) ) )",
+            "profile ramp ( title ( Ramp ) materials ( inherits ( sample.plain ) ) parts ( part rails ( inherits ( sample.plain.rails ) ) part bed ( inherits ( sample.plain.bed ) ) ) detail_levels ( inherits ( sample.plain ) ) )",
+            "profile hump ( title ( Hump ) parts ( part deck ( extrusion plank ( inherits ( siding.deck.rail ) ) " & kerb & " ) ) )",
+            "profile fan ( title ( Fan ) parts ( part deck ( extrusion edge ( inherits ( hump.deck.kerb ) ) extrusion plank ( inherits ( siding.deck.rail ) ) ) ) )",
+            "profile siding ( title ( Siding ) parts ( part deck ( extrusion rail ( inherits ( sample.plain.rails.left ) ) ) ) )",
+            ")")
+        Dim packages As New ProfilePackages
+        packages.Load(folder)
+        Assert.True(packages.isBuilt)
+
+        Dim trackPath As New DynTrackPath
+        trackPath.AddStraight(20)
+        Dim plainPoints As Integer = New ShapeGenerator().GenerateShape(packages.GetProfileByRef("sample.plain"), trackPath, "plain").shape.points.pointList.Count
+        For Each name As String In {"depot.shed", "depot.ramp"}
+            Dim built As Profile = packages.GetProfileByRef(name)
+            Assert.True(built.IsBuilt)
+            Assert.Equal({"rails", "bed"}, built.Parts.Part.Keys.ToArray)
+            Assert.Equal(4, built.Parts.Part("bed").Extrusion("ballast").Vertices.Single.Vertex.Count)
+            Assert.Equal({"near", "far"}, built.Lods.Lod.Keys.ToArray)
+            Assert.Equal(plainPoints, New ShapeGenerator().GenerateShape(built, trackPath, name).shape.points.pointList.Count)
+        Next
+
+        ' fan's edge is merged in the first pass, its plank only in the second, once siding is.
+        Dim fan As Profile.ProfilePart = packages.GetProfileByRef("depot.fan").Parts.Part("deck")
+        Assert.Equal(2, fan.Extrusion("edge").Vertices.Single.Vertex.Count)
+        Assert.Equal(3, fan.Extrusion("plank").Vertices.Single.Vertex.Count)
+        Assert.Equal(3, packages.GetProfileByRef("depot.hump").Parts.Part("deck").Extrusion("plank").Vertices.Single.Vertex.Count)
+    End Sub
+
+    <Fact>
     Public Sub InheritingFromAProtectedPackageIsRefused()
         Dim folder As String = NewFolder()
         WriteUnicode(folder, "locked.profile", "package locked (", "protect ( )", "profile base ( title ( Base ) )", ")")
