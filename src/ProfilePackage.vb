@@ -245,12 +245,15 @@ Public Class PackageFile
           mat.Filter.FilterName.value = m.filter.filter.ToString
           mat.Filter.SetPresent()
         End If
+        ' The .dpp holds the codes that Lighting.ToInt, AlphaTestMode.ToUint and ZbufferMode.ToUint
+        ' give, so each code becomes the name they map to. A code with no name is kept as its
+        ' number, which they read as their default: lighting -1, alpha test 0, z-buffer 1.
         If Not m.lightingIdx.idx.IsNull Then
-          mat.Lighting.LightingMode.value = m.lightingIdx.idx.value
+          mat.Lighting.LightingMode.value = If(Choose(-4 - m.lightingIdx.idx.value, "OptSpecular0", "OptSpecular25", "OptSpecular750", "OptFullBright", "Cruciform", "CruciformLong", "OptHalfBright", "DarkShade"), m.lightingIdx.idx.value.ToString)
           mat.Lighting.SetPresent()
         End If
         If Not m.atm.atm.IsNull Then
-          mat.AlphaTestMode.Mode.value = m.atm.atm.value
+          mat.AlphaTestMode.Mode.value = If(m.atm.atm.value = 1, "trans", m.atm.atm.value.ToString)
           mat.AlphaTestMode.SetPresent()
         End If
         If Not m.mipMapLodBias.IsNull Then
@@ -258,7 +261,7 @@ Public Class PackageFile
           mat.MipMapLodBias.SetPresent()
         End If
         If Not m.zbm.IsNull Then
-          mat.ZbufferMode.Mode.value = m.zbm.zbm.value
+          mat.ZbufferMode.Mode.value = If(Choose(m.zbm.zbm.value + 1, "none", Nothing, "write", "test"), m.zbm.zbm.value.ToString)
           mat.ZbufferMode.SetPresent()
         End If
 
@@ -308,6 +311,12 @@ Public Class PackageFile
             part.VScale.SetPresent()
           Else
             part.VScale.SetAbsent()
+          End If
+          If Not e.maxSegLen.IsNull Then
+            part.MaxSegLength.Length.value = e.maxSegLen.maxSegLen.value
+            part.MaxSegLength.SetPresent()
+          Else
+            part.MaxSegLength.SetAbsent()
           End If
 
           If Not e.smoothGroup.IsNull Then

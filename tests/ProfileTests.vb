@@ -47,9 +47,9 @@ Public Class ProfileTests
     ''' </summary>
     Private Shared Function WriteDpp(ByVal file As String) As Byte()
         Dim head() As Byte = Block(2, DppString(3, "old"), DppString(4, "Old track"), DppString(5, "old@example.org"), DppString(7, "http://example.org/old"), Block(8, BitConverter.GetBytes(1.435F)))
-        Dim material() As Byte = Block(15, BitConverter.GetBytes(1UI), Block(18, DppString(4, "rail"), DppString(19, "TexDiff"), DppString(20, "MipLinear"), DppString(21, "rail.ace"), Block(22, BitConverter.GetBytes(-6))))
+        Dim material() As Byte = Block(15, BitConverter.GetBytes(1UI), Block(18, DppString(4, "rail"), DppString(19, "TexDiff"), DppString(20, "MipLinear"), DppString(21, "rail.ace"), Block(22, BitConverter.GetBytes(-5)), Block(23, BitConverter.GetBytes(1UI)), Block(24, BitConverter.GetBytes(2UI))))
         Dim vertices() As Byte = Block(42, BitConverter.GetBytes(3UI), DppVertex(-0.8F, 0.2F, 0, False), DppVertex(-0.7F, 0.2F, 1, True), DppVertex(0.7F, 0.2F, 0, False))
-        Dim extrusion() As Byte = Block(30, DppString(4, "left"), DppString(18, "rail"), Block(38, BitConverter.GetBytes(1.0F)), Block(39, BitConverter.GetBytes(2.0F)), vertices)
+        Dim extrusion() As Byte = Block(30, DppString(4, "left"), DppString(18, "rail"), Block(35, BitConverter.GetBytes(8.0F)), Block(38, BitConverter.GetBytes(1.0F)), Block(39, BitConverter.GetBytes(2.0F)), vertices)
         Dim parts() As Byte = Block(16, BitConverter.GetBytes(1UI), Block(26, DppString(4, "rails"), Block(29, BitConverter.GetBytes(1UI), extrusion)))
         Dim objects() As Byte = Block(51, BitConverter.GetBytes(2UI), DppObject("track", "", "rails"), DppObject("left_rail", "track", "rails"))
         Dim levels() As Byte = Block(17, BitConverter.GetBytes(1UI), Block(58, DppString(4, "near"), Block(59, BitConverter.GetBytes(250.0F)), Block(60, {CByte(100)}), objects))
@@ -197,10 +197,13 @@ Public Class ProfileTests
         Dim rail As Profile.ProfileMaterial = classic.Materials.Material("rail")
         Assert.Equal("rail.ace", rail.Image.ImageName.value)
         Assert.Equal("MipLinear", rail.Filter.FilterName.value)
-        Assert.Equal("-6", rail.Lighting.LightingMode.value)
+        Assert.Equal(-5, rail.Lighting.ToInt)
+        Assert.Equal(1UI, CUInt(rail.AlphaTestMode.ToUint))
+        Assert.Equal(2UI, rail.ZbufferMode.ToUint)
         Dim left As Profile.PartExtrusion = classic.Parts.Part("rails").Extrusion("left")
         Assert.Equal("rail", left.Material.MatName.value)
         Assert.Equal(2.0F, left.VScale.Length.value)
+        Assert.Equal(8.0F, left.MaxSegLength.Length.value)
         ' The break ends the first run of vertices after the second one.
         Assert.Equal({2, 1}, left.Vertices.Select(Function(v) v.Vertex.Count).ToArray)
         Assert.Equal(0.7F, left.Vertices(1).Vertex(0).X)
@@ -211,6 +214,20 @@ Public Class ProfileTests
         Assert.Equal("track", near.LodObject.Tag)
         Assert.Equal(1.0F, near.LodObject.Origin.Y.value)
         Assert.Equal("rails", near.LodObject.c("left_rail").Part.Single.PartName.value)
+
+        ' Saved as text, the converted package reads back with the same codes, and a shape from
+        ' it carries them, cut into the extrusion's own 8 m segments.
+        Dim text As String = Path.Combine(NewFolder(), "old.profile")
+        legacy.SaveUnicode(text)
+        Dim again As New PackageFile
+        again.Load(text)
+        Dim straight As New DynTrackPath
+        straight.AddStraight(16)
+        Dim shape As MstsShape = New ShapeGenerator().GenerateShape(again.package.GetProfileById("classic"), straight, "old.classic").shape
+        Assert.Equal({-5}, shape.vtx_states.vtx_state.Select(Function(v) v.lightMatIdx.value).Distinct.ToArray)
+        Assert.Equal({1UI}, shape.prim_states.prim_state.Select(Function(p) p.alphaTestMode.value).Distinct.ToArray)
+        Assert.Equal({2UI}, shape.prim_states.prim_state.Select(Function(p) p.zBufMode.value).Distinct.ToArray)
+        Assert.Equal({0.0F, 8.0F, 16.0F}, shape.points.pointList.Select(Function(p) p.z.value).Distinct.OrderBy(Function(z) z).ToArray)
     End Sub
 
     <Fact>
