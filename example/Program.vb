@@ -2,12 +2,13 @@
 ''' Generates a track shape: loads the profile folder, builds a path from the command line, and
 ''' writes the shape as compressed binary and as text.
 ''' Usage: WelvoTia.Example.exe folder package.profile output straight|radius:angle ...
-''' A plain number is a straight of that length; radius:angle is a curve, the angle in degrees.
+''' A plain number is a straight of that length; radius:angle is a curve, the angle in degrees,
+''' both of the same sign: 100:10 curves left, -100:-10 right.
 ''' </summary>
 Module Program
     Function Main(ByVal args() As String) As Integer
         If args.Length < 4 Then
-            Console.WriteLine("Usage: WelvoTia.Example.exe folder package.profile output straight|radius:angle ...")
+            Console.WriteLine("Usage: WelvoTia.Example.exe folder package.profile output straight|radius:angle ... (left 100:10, right -100:-10)")
             Return 1
         End If
         Dim packages As New ProfilePackages

@@ -427,6 +427,7 @@ Public Class RouteFile
         ' A fresh object replaces any route already loaded, so nothing from an earlier file
         ' carries over.
         Tr_RouteFile = New MstsRouteFile
+        fFileName = fileName
         readStream = New MstsUniReader
         ' The 'r' and '0' passed here must match the header written in SaveUnicode, or a saved
         ' file will not read back.

@@ -23,12 +23,13 @@ Public Class TextFormTests
         Dim route As New RouteFile
         route.LoadUnicode(file)
         Assert.Equal("lakeside", route.GetFileName)
-        Dim saved As String = Path.Combine(folder, "saved.trk")
-        route.SaveUnicode(saved)
-        Assert.StartsWith(ChrW(&HFEFF) & "SIMISA@@@@@@@@@@JINX0r0t______" & vbCrLf, System.IO.File.ReadAllText(saved, System.Text.Encoding.Unicode))
+        ' With no name it saves over the file it loaded.
+        System.IO.File.WriteAllText(file, "")
+        route.SaveUnicode()
+        Assert.StartsWith(ChrW(&HFEFF) & "SIMISA@@@@@@@@@@JINX0r0t______" & vbCrLf, System.IO.File.ReadAllText(file, System.Text.Encoding.Unicode))
 
         Dim back As New RouteFile
-        back.LoadUnicode(saved)
+        back.LoadUnicode(file)
         Dim r As MstsRouteFile = back.Tr_RouteFile
         Assert.Equal("Lakeside", r.RouteId.Id.value)
         Assert.Equal("Lakeside Line", r.RouteName.RouteName.value)
