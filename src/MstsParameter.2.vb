@@ -343,14 +343,15 @@ Public MustInherit Class MstsParameterOld
     ''' </summary>
     Public Sub ReadFromStream(ByVal stream As MstsStreamReader)
         fNull = False
-        fToken = stream.ReadStart()
-        If fToken.Name <> Name Then
+        Dim readToken As MstsToken = stream.ReadStart()
+        If readToken.Name <> Name Then
             stream.errors.add(stream.basestream.Position, _
-                              "Parameter mismatch '" & fToken.Name & "''" & _
+                              "Parameter mismatch '" & readToken.Name & "''" & _
                               vbCrLf & vbCrLf & "File:" & stream.GetFileName & "" & vbCrLf & "Offset:" & stream.basestream.Position.ToString)
             stream.Position = stream.basestream.Length + 1
             Exit Sub
         End If
+        fToken = readToken
 
         readcontentfromstream(stream)
         ' ReadEnd is given the opening token to match the end against.
@@ -452,14 +453,17 @@ Public MustInherit Class MstsParameter
 
     ''' <summary>
     ''' The token argument is only used in error messages. The element's own token is replaced by
-    ''' the one read.
+    ''' the one read when that has the element's name; another name is a mismatch, and nothing
+    ''' more is read.
     ''' </summary>
     Public Sub ReadFromStream(ByVal token As MstsToken, ByVal stream As MstsStreamReader)
         fNull = False
-        fToken = stream.ReadStart()
-        If fToken.Name <> Name Then
+        Dim readToken As MstsToken = stream.ReadStart()
+        If readToken.Name <> Name Then
             ParserParameterMismatch(token, stream)
+            Exit Sub
         End If
+        fToken = readToken
 
         readcontentfromstream(stream)
         If Not stream.ReadEnd(fToken) Then

@@ -37,6 +37,8 @@ Public Class MstsTexture
             s = stream.PeekStart
             Select Case s.Name
                 Case "shape_header"
+                    Dim header As New MstsShape.MstsShapeHeader
+                    header.ReadFromStream(s, stream)
                 Case Else
                     ' Any child other than shape_header goes to ParserUnexpectedChild and ends
                     ' parsing of this block.

@@ -242,7 +242,7 @@ Public Class MstsRouteFile : Inherits MstsParameter
         Public Filename As MstsString = New MstsString("FileName", "")
 
         Public Sub New()
-            MyBase.New("Filename")
+            MyBase.New("FileName")
         End Sub
         Public Overrides Function HasContent() As Boolean
             Return False

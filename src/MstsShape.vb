@@ -3307,6 +3307,7 @@ Public Class MstsShape
                                     vertex_idxs.ReadFromStream(t, stream)
                                     t = stream.PeekStart
                                     normal_idxs.ReadFromStream(t, stream)
+                                    t = stream.PeekStart
                                     flags.ReadFromStream(t, stream)
                                 End Sub 'readcontentfromstream
 

@@ -108,9 +108,10 @@ Public Class TextFormTests
     <Fact>
     Public Sub TextureLoadsFromTextAndCompressedBinary()
         Dim folder As String = NewFolder()
-        Dim file As String = WriteUnicode(folder, "plain.ace", "SIMISA@@@@@@@@@@JINX0s1t______", "", "texture (", ")")
+        Dim file As String = WriteUnicode(folder, "plain.ace", "SIMISA@@@@@@@@@@JINX0s1t______", "", "texture (", vbTab & "shape_header ( 00000000 00000000 )", ")")
         Dim ace As New AceFile
-        ace.Load(file)
+        ' The shape header is read past, so the load ends.
+        Assert.True(System.Threading.Tasks.Task.Run(Sub() ace.Load(file)).Wait(TimeSpan.FromSeconds(30)))
         Assert.False(ace.texture.IsNull)
         Dim text As String = Path.Combine(folder, "text.ace")
         Dim binary As String = Path.Combine(folder, "binary.ace")
@@ -123,124 +124,132 @@ Public Class TextFormTests
         Assert.False(fromText.texture.IsNull)
         Assert.Equal("texture", fromText.texture.Name)
         Dim fromBinary As New AceFile
+        Dim dump As String = Path.Combine(Directory.GetCurrentDirectory(), "draberio_track1.bin")
+        System.IO.File.Delete(dump)
         fromBinary.Load(binary)
         Assert.False(fromBinary.texture.IsNull)
+        ' Loading writes nothing into the working folder.
+        Assert.False(System.IO.File.Exists(dump))
         Assert.Equal("texture", fromBinary.texture.Name)
     End Sub
+
+    ''' <summary>
+    ''' A small text shape: one triangle in one sub-object of one detail level.
+    ''' </summary>
+    Private Shared ReadOnly SmallShape() As String = {
+            "SIMISA@@@@@@@@@@JINX0s1t______", "",
+            "shape (",
+            vbTab & "shape_header ( 00000000 00000000 )",
+            vbTab & "volumes ( 1",
+            vbTab & vbTab & "vol_sphere (",
+            vbTab & vbTab & vbTab & "vector ( 0.5 0.5 0 ) 1.5",
+            vbTab & vbTab & ")",
+            vbTab & ")",
+            vbTab & "shader_names ( 1",
+            vbTab & vbTab & "named_shader ( TexDiff )",
+            vbTab & ")",
+            vbTab & "texture_filter_names ( 1",
+            vbTab & vbTab & "named_filter_mode ( MipLinear )",
+            vbTab & ")",
+            vbTab & "points ( 3",
+            vbTab & vbTab & "point ( 0 0 0 )",
+            vbTab & vbTab & "point ( 1 0 0 )",
+            vbTab & vbTab & "point ( 0 1 0 )",
+            vbTab & ")",
+            vbTab & "uv_points ( 3",
+            vbTab & vbTab & "uv_point ( 0 0 )",
+            vbTab & vbTab & "uv_point ( 1 0 )",
+            vbTab & vbTab & "uv_point ( 0 1 )",
+            vbTab & ")",
+            vbTab & "normals ( 1",
+            vbTab & vbTab & "vector ( 0 0 -1 )",
+            vbTab & ")",
+            vbTab & "sort_vectors ( 1",
+            vbTab & vbTab & "vector ( 0.5 0.5 0 )",
+            vbTab & ")",
+            vbTab & "colours ( 0 )",
+            vbTab & "matrices ( 1",
+            vbTab & vbTab & "matrix MAIN ( 1 0 0 0 1 0 0 0 1 0 0.25 0 )",
+            vbTab & ")",
+            vbTab & "images ( 1",
+            vbTab & vbTab & "image ( rail.ace )",
+            vbTab & ")",
+            vbTab & "textures ( 1",
+            vbTab & vbTab & "texture ( 0 0 -3 ff000000 )",
+            vbTab & ")",
+            vbTab & "light_materials ( 0 )",
+            vbTab & "light_model_cfgs ( 1",
+            vbTab & vbTab & "light_model_cfg ( 00000000",
+            vbTab & vbTab & vbTab & "uv_ops ( 1",
+            vbTab & vbTab & vbTab & vbTab & "uv_op_copy ( 1 0 )",
+            vbTab & vbTab & vbTab & ")",
+            vbTab & vbTab & ")",
+            vbTab & ")",
+            vbTab & "vtx_states ( 1",
+            vbTab & vbTab & "vtx_state ( 00000000 0 -5 0 00000002 )",
+            vbTab & ")",
+            vbTab & "prim_states ( 1",
+            vbTab & vbTab & "prim_state Rail ( 00000000 0",
+            vbTab & vbTab & vbTab & "tex_idxs ( 1 0 ) 0 0 1 0 1",
+            vbTab & vbTab & ")",
+            vbTab & ")",
+            vbTab & "lod_controls ( 1",
+            vbTab & vbTab & "lod_control (",
+            vbTab & vbTab & vbTab & "distance_levels_header ( 0 )",
+            vbTab & vbTab & vbTab & "distance_levels ( 1",
+            vbTab & vbTab & vbTab & vbTab & "distance_level (",
+            vbTab & vbTab & vbTab & vbTab & vbTab & "distance_level_header (",
+            vbTab & vbTab & vbTab & vbTab & vbTab & vbTab & "dlevel_selection ( 2000 )",
+            vbTab & vbTab & vbTab & vbTab & vbTab & vbTab & "hierarchy ( 1 -1 )",
+            vbTab & vbTab & vbTab & vbTab & vbTab & ")",
+            vbTab & vbTab & vbTab & vbTab & vbTab & "sub_objects ( 1",
+            vbTab & vbTab & vbTab & vbTab & vbTab & vbTab & "sub_object (",
+            vbTab & vbTab & vbTab & vbTab & vbTab & vbTab & vbTab & "sub_object_header ( 00000400 -1 -1 000001d2 000001c4",
+            vbTab & vbTab & vbTab & vbTab & vbTab & vbTab & vbTab & vbTab & "geometry_info ( 1 1 0 3 0 0 1 0 0 0",
+            vbTab & vbTab & vbTab & vbTab & vbTab & vbTab & vbTab & vbTab & vbTab & "geometry_nodes ( 1",
+            vbTab & vbTab & vbTab & vbTab & vbTab & vbTab & vbTab & vbTab & vbTab & vbTab & "geometry_node ( 1 0 1 0 0",
+            vbTab & vbTab & vbTab & vbTab & vbTab & vbTab & vbTab & vbTab & vbTab & vbTab & vbTab & "cullable_prims ( 1 1 3 )",
+            vbTab & vbTab & vbTab & vbTab & vbTab & vbTab & vbTab & vbTab & vbTab & vbTab & ")",
+            vbTab & vbTab & vbTab & vbTab & vbTab & vbTab & vbTab & vbTab & vbTab & ")",
+            vbTab & vbTab & vbTab & vbTab & vbTab & vbTab & vbTab & vbTab & vbTab & "geometry_node_map ( 1 0 )",
+            vbTab & vbTab & vbTab & vbTab & vbTab & vbTab & vbTab & vbTab & ")",
+            vbTab & vbTab & vbTab & vbTab & vbTab & vbTab & vbTab & vbTab & "subobject_shaders ( 1 0 )",
+            vbTab & vbTab & vbTab & vbTab & vbTab & vbTab & vbTab & vbTab & "subobject_light_cfgs ( 1 0 ) 0",
+            vbTab & vbTab & vbTab & vbTab & vbTab & vbTab & vbTab & ")",
+            vbTab & vbTab & vbTab & vbTab & vbTab & vbTab & vbTab & "vertices ( 3",
+            vbTab & vbTab & vbTab & vbTab & vbTab & vbTab & vbTab & vbTab & "vertex ( 00000000 0 0 ffffffff ff000000",
+            vbTab & vbTab & vbTab & vbTab & vbTab & vbTab & vbTab & vbTab & vbTab & "vertex_uvs ( 1 0 )",
+            vbTab & vbTab & vbTab & vbTab & vbTab & vbTab & vbTab & vbTab & ")",
+            vbTab & vbTab & vbTab & vbTab & vbTab & vbTab & vbTab & vbTab & "vertex ( 00000000 1 0 ffffffff ff000000",
+            vbTab & vbTab & vbTab & vbTab & vbTab & vbTab & vbTab & vbTab & vbTab & "vertex_uvs ( 1 1 )",
+            vbTab & vbTab & vbTab & vbTab & vbTab & vbTab & vbTab & vbTab & ")",
+            vbTab & vbTab & vbTab & vbTab & vbTab & vbTab & vbTab & vbTab & "vertex ( 00000000 2 0 ffffffff ff000000",
+            vbTab & vbTab & vbTab & vbTab & vbTab & vbTab & vbTab & vbTab & vbTab & "vertex_uvs ( 1 2 )",
+            vbTab & vbTab & vbTab & vbTab & vbTab & vbTab & vbTab & vbTab & ")",
+            vbTab & vbTab & vbTab & vbTab & vbTab & vbTab & vbTab & ")",
+            vbTab & vbTab & vbTab & vbTab & vbTab & vbTab & vbTab & "vertex_sets ( 1",
+            vbTab & vbTab & vbTab & vbTab & vbTab & vbTab & vbTab & vbTab & "vertex_set ( 0 0 3 )",
+            vbTab & vbTab & vbTab & vbTab & vbTab & vbTab & vbTab & ")",
+            vbTab & vbTab & vbTab & vbTab & vbTab & vbTab & vbTab & "primitives ( 2",
+            vbTab & vbTab & vbTab & vbTab & vbTab & vbTab & vbTab & vbTab & "prim_state_idx ( 0 )",
+            vbTab & vbTab & vbTab & vbTab & vbTab & vbTab & vbTab & vbTab & "indexed_trilist (",
+            vbTab & vbTab & vbTab & vbTab & vbTab & vbTab & vbTab & vbTab & vbTab & "vertex_idxs ( 3 0 1 2 )",
+            vbTab & vbTab & vbTab & vbTab & vbTab & vbTab & vbTab & vbTab & vbTab & "normal_idxs ( 1 0 3 )",
+            vbTab & vbTab & vbTab & vbTab & vbTab & vbTab & vbTab & vbTab & vbTab & "flags ( 1 00000000 )",
+            vbTab & vbTab & vbTab & vbTab & vbTab & vbTab & vbTab & vbTab & ")",
+            vbTab & vbTab & vbTab & vbTab & vbTab & vbTab & vbTab & ")",
+            vbTab & vbTab & vbTab & vbTab & vbTab & vbTab & ")",
+            vbTab & vbTab & vbTab & vbTab & vbTab & ")",
+            vbTab & vbTab & vbTab & vbTab & ")",
+            vbTab & vbTab & vbTab & ")",
+            vbTab & vbTab & ")",
+            vbTab & ")",
+            ")"}
 
     <Fact>
     Public Sub ShapeLoadsFromTextAndSavesAsTextAndCompressedBinary()
         Dim folder As String = NewFolder()
-        Dim t As String = vbTab
-        Dim file As String = WriteUnicode(folder, "small.s",
-            "SIMISA@@@@@@@@@@JINX0s1t______", "",
-            "shape (",
-            t & "shape_header ( 00000000 00000000 )",
-            t & "volumes ( 1",
-            t & t & "vol_sphere (",
-            t & t & t & "vector ( 0.5 0.5 0 ) 1.5",
-            t & t & ")",
-            t & ")",
-            t & "shader_names ( 1",
-            t & t & "named_shader ( TexDiff )",
-            t & ")",
-            t & "texture_filter_names ( 1",
-            t & t & "named_filter_mode ( MipLinear )",
-            t & ")",
-            t & "points ( 3",
-            t & t & "point ( 0 0 0 )",
-            t & t & "point ( 1 0 0 )",
-            t & t & "point ( 0 1 0 )",
-            t & ")",
-            t & "uv_points ( 3",
-            t & t & "uv_point ( 0 0 )",
-            t & t & "uv_point ( 1 0 )",
-            t & t & "uv_point ( 0 1 )",
-            t & ")",
-            t & "normals ( 1",
-            t & t & "vector ( 0 0 -1 )",
-            t & ")",
-            t & "sort_vectors ( 1",
-            t & t & "vector ( 0.5 0.5 0 )",
-            t & ")",
-            t & "colours ( 0 )",
-            t & "matrices ( 1",
-            t & t & "matrix MAIN ( 1 0 0 0 1 0 0 0 1 0 0.25 0 )",
-            t & ")",
-            t & "images ( 1",
-            t & t & "image ( rail.ace )",
-            t & ")",
-            t & "textures ( 1",
-            t & t & "texture ( 0 0 -3 ff000000 )",
-            t & ")",
-            t & "light_materials ( 0 )",
-            t & "light_model_cfgs ( 1",
-            t & t & "light_model_cfg ( 00000000",
-            t & t & t & "uv_ops ( 1",
-            t & t & t & t & "uv_op_copy ( 1 0 )",
-            t & t & t & ")",
-            t & t & ")",
-            t & ")",
-            t & "vtx_states ( 1",
-            t & t & "vtx_state ( 00000000 0 -5 0 00000002 )",
-            t & ")",
-            t & "prim_states ( 1",
-            t & t & "prim_state Rail ( 00000000 0",
-            t & t & t & "tex_idxs ( 1 0 ) 0 0 1 0 1",
-            t & t & ")",
-            t & ")",
-            t & "lod_controls ( 1",
-            t & t & "lod_control (",
-            t & t & t & "distance_levels_header ( 0 )",
-            t & t & t & "distance_levels ( 1",
-            t & t & t & t & "distance_level (",
-            t & t & t & t & t & "distance_level_header (",
-            t & t & t & t & t & t & "dlevel_selection ( 2000 )",
-            t & t & t & t & t & t & "hierarchy ( 1 -1 )",
-            t & t & t & t & t & ")",
-            t & t & t & t & t & "sub_objects ( 1",
-            t & t & t & t & t & t & "sub_object (",
-            t & t & t & t & t & t & t & "sub_object_header ( 00000400 -1 -1 000001d2 000001c4",
-            t & t & t & t & t & t & t & t & "geometry_info ( 1 1 0 3 0 0 1 0 0 0",
-            t & t & t & t & t & t & t & t & t & "geometry_nodes ( 1",
-            t & t & t & t & t & t & t & t & t & t & "geometry_node ( 1 0 1 0 0",
-            t & t & t & t & t & t & t & t & t & t & t & "cullable_prims ( 1 1 3 )",
-            t & t & t & t & t & t & t & t & t & t & ")",
-            t & t & t & t & t & t & t & t & t & ")",
-            t & t & t & t & t & t & t & t & t & "geometry_node_map ( 1 0 )",
-            t & t & t & t & t & t & t & t & ")",
-            t & t & t & t & t & t & t & t & "subobject_shaders ( 1 0 )",
-            t & t & t & t & t & t & t & t & "subobject_light_cfgs ( 1 0 ) 0",
-            t & t & t & t & t & t & t & ")",
-            t & t & t & t & t & t & t & "vertices ( 3",
-            t & t & t & t & t & t & t & t & "vertex ( 00000000 0 0 ffffffff ff000000",
-            t & t & t & t & t & t & t & t & t & "vertex_uvs ( 1 0 )",
-            t & t & t & t & t & t & t & t & ")",
-            t & t & t & t & t & t & t & t & "vertex ( 00000000 1 0 ffffffff ff000000",
-            t & t & t & t & t & t & t & t & t & "vertex_uvs ( 1 1 )",
-            t & t & t & t & t & t & t & t & ")",
-            t & t & t & t & t & t & t & t & "vertex ( 00000000 2 0 ffffffff ff000000",
-            t & t & t & t & t & t & t & t & t & "vertex_uvs ( 1 2 )",
-            t & t & t & t & t & t & t & t & ")",
-            t & t & t & t & t & t & t & ")",
-            t & t & t & t & t & t & t & "vertex_sets ( 1",
-            t & t & t & t & t & t & t & t & "vertex_set ( 0 0 3 )",
-            t & t & t & t & t & t & t & ")",
-            t & t & t & t & t & t & t & "primitives ( 2",
-            t & t & t & t & t & t & t & t & "prim_state_idx ( 0 )",
-            t & t & t & t & t & t & t & t & "indexed_trilist (",
-            t & t & t & t & t & t & t & t & t & "vertex_idxs ( 3 0 1 2 )",
-            t & t & t & t & t & t & t & t & t & "normal_idxs ( 1 0 3 )",
-            t & t & t & t & t & t & t & t & t & "flags ( 1 00000000 )",
-            t & t & t & t & t & t & t & t & ")",
-            t & t & t & t & t & t & t & ")",
-            t & t & t & t & t & t & ")",
-            t & t & t & t & t & ")",
-            t & t & t & t & ")",
-            t & t & t & ")",
-            t & t & ")",
-            t & ")",
-            ")")
+        Dim file As String = WriteUnicode(folder, "small.s", SmallShape)
         Dim shape As New ShapeFile
         shape.Load(file)
         CheckSmallShape(shape.shape)
@@ -253,7 +262,10 @@ Public Class TextFormTests
         fromText.Load(text)
         CheckSmallShape(fromText.shape)
         Dim fromBinary As New ShapeFile
-        fromBinary.Load(binary)
+        ' Opened for reading only, so a file that another reader holds open loads too.
+        Using New FileStream(binary, FileMode.Open, FileAccess.Read, FileShare.Read)
+            fromBinary.Load(binary)
+        End Using
         CheckSmallShape(fromBinary.shape)
         ' The binary form without compression, as SaveBinary writes it before Compress.
         Dim plainWriter As New MstsBinWriter
@@ -266,6 +278,25 @@ Public Class TextFormTests
         Dim again As String = Path.Combine(folder, "again.s")
         fromBinary.SaveUnicode(again)
         Assert.Equal(System.IO.File.ReadAllText(text), System.IO.File.ReadAllText(again))
+
+        ' A compressed text shape is not read, so a save with no name still goes to the file the
+        ' held shape came from.
+        Dim packed As String = WriteUnicode(folder, "packed.s", "SIMISA@F@@@@@@@@JINX0s1t______", "")
+        Dim packedBytes() As Byte = System.IO.File.ReadAllBytes(packed)
+        fromText.Load(packed)
+        fromText.SaveUnicode()
+        Assert.Equal(packedBytes, System.IO.File.ReadAllBytes(packed))
+        Assert.Equal(System.IO.File.ReadAllText(again), System.IO.File.ReadAllText(text))
+
+        ' A shape that fails to parse is reported: a count that is no number, and a binary shape
+        ' cut off inside a string.
+        Dim bad As String = WriteUnicode(folder, "bad.s", SmallShape.Select(Function(l) l.Replace("points ( 3", "points ( three")).ToArray)
+        Assert.Contains("MsgBox", Assert.ThrowsAny(Of Exception)(Sub() Call New ShapeFile().Load(bad)).StackTrace)
+        Dim plainBytes() As Byte = System.IO.File.ReadAllBytes(Path.Combine(folder, "plain.s"))
+        Dim shader() As Byte = System.Text.Encoding.Unicode.GetBytes("TexDiff")
+        Dim cut As Integer = Enumerable.Range(0, plainBytes.Length).First(Function(i) plainBytes.Skip(i).Take(shader.Length).SequenceEqual(shader))
+        System.IO.File.WriteAllBytes(Path.Combine(folder, "cut.s"), plainBytes.Take(cut).ToArray)
+        Assert.Contains("MsgBox", Assert.ThrowsAny(Of Exception)(Sub() Call New ShapeFile().Load(Path.Combine(folder, "cut.s"))).StackTrace)
     End Sub
 
     Private Shared Sub CheckSmallShape(ByVal shape As MstsShape)
@@ -296,7 +327,7 @@ Public Class TextFormTests
     <Fact>
     Public Sub UnexpectedChildIsRecordedOnceAndLoadingStops()
         Dim folder As String = NewFolder()
-        Dim file As String = WriteUnicode(folder, "odd.trk",
+        Dim route As String = WriteUnicode(folder, "odd.trk",
             "SIMISA@@@@@@@@@@JINX0r0t______", "",
             "Tr_RouteFile (",
             vbTab & "RouteID ( Odd )",
@@ -306,17 +337,17 @@ Public Class TextFormTests
             vbTab & "Era ( 2 )",
             ")")
         Dim stream As New MstsUniReader
-        stream.OpenRead(file, "r"c, "0"c)
-        Dim route As New MstsRouteFile
-        stream.ReadParameter(stream.PeekStart, route)
-        Assert.Equal("Odd", route.RouteId.Id.value)
-        Assert.Equal(0UI, route.Era.Era.value)
+        stream.OpenRead(route, "r"c, "0"c)
+        Dim routeFile As New MstsRouteFile
+        stream.ReadParameter(stream.PeekStart, routeFile)
+        Assert.Equal("Odd", routeFile.RouteId.Id.value)
+        Assert.Equal(0UI, routeFile.Era.Era.value)
         Dim only As PackageErrors.PackageError = Assert.Single(stream.errors.errorList)
         Assert.Contains("Unexpected child 'AutumnFog' for parameter 'Environment'", only.getText)
-        Assert.Contains("File:" & file, only.getText)
+        Assert.Contains("File:" & route, only.getText)
 
         ' A shape data file with a block its parser does not know, as many hold.
-        file = WriteUnicode(folder, "box.sd",
+        Dim file As String = WriteUnicode(folder, "box.sd",
             "SIMISA@@@@@@@@@@JINX0t0t______", "",
             "shape ( box.s",
             vbTab & "ESD_Detail_Level ( 1 )",
@@ -328,6 +359,20 @@ Public Class TextFormTests
         stream.ReadParameter(stream.PeekStart, data)
         Assert.Equal("box.s", data.FileName.value)
         Assert.Contains("Unexpected child 'ESD_Bounding_Box' for parameter 'shape'", Assert.Single(stream.errors.errorList).getText)
+
+        ' A block of another kind where a parameter is expected is a mismatch, and is not read.
+        stream = New MstsUniReader
+        stream.OpenRead(route, "t"c, "0"c)
+        data = New MstsShapeData("")
+        stream.ReadParameter(stream.PeekStart, data)
+        Assert.Equal("", data.FileName.value)
+        Assert.Contains("Parameter mismatch 'Tr_RouteFile' for parameter 'shape'", Assert.Single(stream.errors.errorList).getText)
+        ' In a triangle list, what stands in the place of the flags is named as found.
+        file = WriteUnicode(folder, "noflags.s", SmallShape.Select(Function(l) l.Replace("flags ( 1 00000000 )", "vertex_idxs ( 3 0 1 2 )")).ToArray)
+        stream = New MstsUniReader
+        stream.OpenRead(file, "s"c, "1"c)
+        stream.ReadParameter(stream.PeekStart, New MstsShape)
+        Assert.Contains("Parameter mismatch 'vertex_idxs' for parameter 'flags'", Assert.Single(stream.errors.errorList).getText)
     End Sub
 
 End Class
