@@ -94,11 +94,8 @@ Public Class Mesh
         End Sub
 
         Public Sub CalcVertexNormals()
-            Dim i As Integer
-            For i = 0 To sub_objects.Count - 1
-                ' This indexes the dictionary by key, not by position, so the sub-object ids must
-                ' run from 0 to Count-1. Any other set of ids throws KeyNotFoundException.
-                sub_objects(i).CalcVertexNormals()
+            For Each subObject As MeshSubObject In sub_objects.Values
+                subObject.CalcVertexNormals()
             Next
         End Sub
 
@@ -152,44 +149,46 @@ Public Class Mesh
                 ''' smooth groups keep hard edges between them.
                 ''' </summary>
                 Public Sub CalcVertexNormals()
-                    'Stage 1: Set vertex normals to face normals
+                    'Stage 1: Clear the vertex normals. Quads share vertices between their two
+                    ' faces, so a vertex may be reached through more than one face below.
                     Dim i As Integer
                     ' count is UInt32, but subtracting the Integer 1 widens the bound to Long. An
                     ' empty part therefore gives an upper bound of -1 and the loop does not run.
                     For i = 0 To faces.count - 1
-                        faces.face(i).vertex1.nx = faces.face(i).normal.nx
-                        faces.face(i).vertex1.ny = faces.face(i).normal.ny
-                        faces.face(i).vertex1.nz = faces.face(i).normal.nz
+                        faces.face(i).vertex1.nx = 0
+                        faces.face(i).vertex1.ny = 0
+                        faces.face(i).vertex1.nz = 0
 
-                        faces.face(i).vertex2.nx = faces.face(i).normal.nx
-                        faces.face(i).vertex2.ny = faces.face(i).normal.ny
-                        faces.face(i).vertex2.nz = faces.face(i).normal.nz
+                        faces.face(i).vertex2.nx = 0
+                        faces.face(i).vertex2.ny = 0
+                        faces.face(i).vertex2.nz = 0
 
-                        faces.face(i).vertex3.nx = faces.face(i).normal.nx
-                        faces.face(i).vertex3.ny = faces.face(i).normal.ny
-                        faces.face(i).vertex3.nz = faces.face(i).normal.nz
+                        faces.face(i).vertex3.nx = 0
+                        faces.face(i).vertex3.ny = 0
+                        faces.face(i).vertex3.nz = 0
                     Next
                     'Stage 2: Renormalise all common vertices defined by all faces in the same smooth group
                     Dim jj As Integer
                     Dim ii As Integer
                     For jj = 0 To faces.count - 1
                         For ii = 0 To faces.count - 1
-                            ' Skipping ii = jj stops a face from adding its own normal twice,
-                            ' since Stage 1 already put it on its vertices.
-                            If jj <> ii AndAlso faces.face(jj).smooth_group = faces.face(ii).smooth_group Then
+                            ' Each vertex sums the normals of every face at its position, its own
+                            ' included; a vertex reached through two faces gets that sum twice,
+                            ' which Stage 3 normalises to the same direction.
+                            If faces.face(jj).smooth_group = faces.face(ii).smooth_group Then
                                 ' Vertices match only on exact x, y and z equality, so positions
                                 ' that differ by rounding are not smoothed together.
-                                If faces.face(jj).vertex1.IsMatch(faces.face(ii).vertex1) Then faces.face(jj).vertex1.AddNormal(faces.face(ii).vertex1)
-                                If faces.face(jj).vertex1.IsMatch(faces.face(ii).vertex2) Then faces.face(jj).vertex1.AddNormal(faces.face(ii).vertex2)
-                                If faces.face(jj).vertex1.IsMatch(faces.face(ii).vertex3) Then faces.face(jj).vertex1.AddNormal(faces.face(ii).vertex3)
+                                If faces.face(jj).vertex1.IsMatch(faces.face(ii).vertex1) Then faces.face(jj).vertex1.AddNormal(faces.face(ii).normal)
+                                If faces.face(jj).vertex1.IsMatch(faces.face(ii).vertex2) Then faces.face(jj).vertex1.AddNormal(faces.face(ii).normal)
+                                If faces.face(jj).vertex1.IsMatch(faces.face(ii).vertex3) Then faces.face(jj).vertex1.AddNormal(faces.face(ii).normal)
 
-                                If faces.face(jj).vertex2.IsMatch(faces.face(ii).vertex1) Then faces.face(jj).vertex2.AddNormal(faces.face(ii).vertex1)
-                                If faces.face(jj).vertex2.IsMatch(faces.face(ii).vertex2) Then faces.face(jj).vertex2.AddNormal(faces.face(ii).vertex2)
-                                If faces.face(jj).vertex2.IsMatch(faces.face(ii).vertex3) Then faces.face(jj).vertex2.AddNormal(faces.face(ii).vertex3)
+                                If faces.face(jj).vertex2.IsMatch(faces.face(ii).vertex1) Then faces.face(jj).vertex2.AddNormal(faces.face(ii).normal)
+                                If faces.face(jj).vertex2.IsMatch(faces.face(ii).vertex2) Then faces.face(jj).vertex2.AddNormal(faces.face(ii).normal)
+                                If faces.face(jj).vertex2.IsMatch(faces.face(ii).vertex3) Then faces.face(jj).vertex2.AddNormal(faces.face(ii).normal)
 
-                                If faces.face(jj).vertex3.IsMatch(faces.face(ii).vertex1) Then faces.face(jj).vertex3.AddNormal(faces.face(ii).vertex1)
-                                If faces.face(jj).vertex3.IsMatch(faces.face(ii).vertex2) Then faces.face(jj).vertex3.AddNormal(faces.face(ii).vertex2)
-                                If faces.face(jj).vertex3.IsMatch(faces.face(ii).vertex3) Then faces.face(jj).vertex3.AddNormal(faces.face(ii).vertex3)
+                                If faces.face(jj).vertex3.IsMatch(faces.face(ii).vertex1) Then faces.face(jj).vertex3.AddNormal(faces.face(ii).normal)
+                                If faces.face(jj).vertex3.IsMatch(faces.face(ii).vertex2) Then faces.face(jj).vertex3.AddNormal(faces.face(ii).normal)
+                                If faces.face(jj).vertex3.IsMatch(faces.face(ii).vertex3) Then faces.face(jj).vertex3.AddNormal(faces.face(ii).normal)
                             End If
                         Next
                     Next
@@ -364,12 +363,12 @@ Public Class Mesh
                         Return x = vertex.x And y = vertex.y And z = vertex.z
                     End Function
 
-                    Public Sub AddNormal(ByVal vertex As MeshPoint)
+                    Public Sub AddNormal(ByVal normal As MeshNormal)
                         ' Components are summed as they are. The result is not unit length until
                         ' Normalise is called.
-                        nx += vertex.nx
-                        ny += vertex.ny
-                        nz += vertex.nz
+                        nx += normal.nx
+                        ny += normal.ny
+                        nz += normal.nz
                     End Sub
 
                     Public Sub Normalise()

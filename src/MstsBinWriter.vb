@@ -169,7 +169,7 @@ Public Class MstsBinWriter
     Sub CompressPackage()
         Dim compressedBytes() As Byte, cmpLen As UInteger
         Me.basestream.Position = 0
-        Dim outputBytes(CInt(basestream.Length - 0)) As Byte
+        Dim outputBytes(CInt(basestream.Length - 1)) As Byte
         Me.basestream.Read(outputBytes, 0, CInt(Me.basestream.Length - 0))
         cmpLen = CUInt(outputBytes.Length)
         Dim compressor As Zlib = New Zlib

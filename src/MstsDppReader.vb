@@ -154,7 +154,7 @@ Public Class MstsDppReader
             Case 40
                 result = New MstsToken("clear_vertices", tag, id, offset, len)
             Case 41
-                result = New MstsToken("smooth_group", tag, id, offset, len)
+                result = New MstsToken("unknown41", tag, id, offset, len)
             Case 42
                 result = New MstsToken("vertices", tag, id, offset, len)
             Case 43

@@ -132,7 +132,7 @@ Public Class MstsShape
 
             'Don't try and process lod if there are no sub_objects (ie empty lod).
             If lod.sub_objects.Count = 0 Then
-                Exit For
+                Continue For
             End If
 
             'default distance level contained in lod controls

@@ -526,6 +526,7 @@ Public Class Profile
         Public Overrides Sub WriteContentToStream(ByVal stream As MstsStreamWriter, ByVal indent As Byte)
             If Not (Inherit.IsNull) Then Inherit.WriteToStream(stream, indent)
             If Not (Protect.IsNull) Then Protect.WriteToStream(stream, indent)
+            If Not (Drop.IsNull) Then Drop.WriteToStream(stream, indent)
 
             For Each thisPart As ProfilePart In Part.Values
                 thisPart.WriteToStream(stream, indent)
@@ -3043,6 +3044,9 @@ Public Class Profile
 
                     Case "inherits"
                         Inherit.ReadFromStream(newToken, stream)
+
+                    Case "protect"
+                        Protect.ReadFromStream(newToken, stream)
 
                     Case "drop"
                         Drop.ReadFromStream(newToken, stream)

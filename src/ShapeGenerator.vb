@@ -151,7 +151,7 @@ Public Class ShapeGenerator
             If maxSegLength = 0 Then maxSegLength = 10
 
             'Vertical Length of segments
-            Dim segments As Integer = length \ maxSegLength
+            Dim segments As Integer = Int(length / maxSegLength)
             ' The product is Single and is rounded back to Integer with banker's rounding: 5
             ' segments at 50 percent quality give 2.5, stored as 2.
             segments *= quality
@@ -391,11 +391,13 @@ Public Class ShapeGenerator
             Dim arrayOffset As Single = arrayPart.Offset.Length.value
             Dim nextArrayPos As Single = dist
             ' Interval must be positive: with zero or a negative interval this loop never ends
-            ' once dist is above zero. Otherwise it brings dist into the range (0, interval]: dist
-            ' 25 with interval 10 gives 5, and dist 20 gives 10.
+            ' once dist is above zero. Otherwise it brings dist into the range (0, interval], and
+            ' the first copy goes where the spacing from the path start falls next: dist 23 with
+            ' interval 10 gives 7, dist 25 gives 5, and dist 20 gives 10.
             Do While (nextArrayPos - arrayInterval > 0)
                 nextArrayPos -= arrayInterval
             Loop
+            If nextArrayPos > 0 And nextArrayPos < arrayInterval Then nextArrayPos = arrayInterval - nextArrayPos
             nextArrayPos += arrayOffset
 
             For arrayPos As Single = nextArrayPos To length Step arrayInterval

@@ -31,9 +31,8 @@ Public Class ProfilePackages
             Dim rValues As String() = Split(ref, ".")
             Dim pkid As String = rValues(0)
             Dim prid As String = rValues(1)
-            ' An unknown package id makes GetPackageById return Nothing, and the call on it then
-            ' throws instead of returning Nothing.
-            returnValue = GetPackageById(pkid).GetProfileById(prid)
+            ' An unknown package id makes GetPackageById return Nothing, and so this returns Nothing.
+            If GetPackageById(pkid) IsNot Nothing Then returnValue = GetPackageById(pkid).GetProfileById(prid)
         End If
         Return returnValue
     End Function

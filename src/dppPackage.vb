@@ -423,7 +423,7 @@ Public Class dppPackage
         Public key As New MstsString
 
         Public Overrides Sub readcontentfromstream(ByVal stream As MstsStreamReader)
-            Dim tempString As String = 0
+            Dim tempString As String = ""
             ' Always reads exactly 16 byte values (0 to 15 inclusive). The count is fixed
             ' here and not read from the input.
             For count As Integer = 0 To 15
@@ -914,13 +914,13 @@ Public Class dppPackage
 
     ''' <summary>
     ''' Single-value element holding one float. Its element name passed to the base is
-    ''' "bias".
+    ''' "mipmaplodbias".
     ''' </summary>
     Public Class dppMipMapLodBias
         Inherits MstsParameter
 
         Public Sub New()
-            MyBase.New("bias")
+            MyBase.New("mipmaplodbias")
         End Sub
         Public Overrides Function HasContent() As Boolean
             Return False
@@ -1248,7 +1248,7 @@ Public Class dppPackage
                         inherit.ReadFromStream(childToken, stream)
                     Case "material"
                         material.ReadFromStream(childToken, stream)
-                    Case "smooth_group"
+                    Case "unknown41"
                         smoothGroup.ReadFromStream(childToken, stream)
                     Case "unknown46"
                         unknown46.ReadFromStream(childToken, stream)

@@ -47,14 +47,15 @@ Public Class ProfileTests
     ''' </summary>
     Private Shared Function WriteDpp(ByVal file As String) As Byte()
         Dim head() As Byte = Block(2, DppString(3, "old"), DppString(4, "Old track"), DppString(5, "old@example.org"), DppString(7, "http://example.org/old"), Block(8, BitConverter.GetBytes(1.435F)))
-        Dim material() As Byte = Block(15, BitConverter.GetBytes(1UI), Block(18, DppString(4, "rail"), DppString(19, "TexDiff"), DppString(20, "MipLinear"), DppString(21, "rail.ace"), Block(22, BitConverter.GetBytes(-5)), Block(23, BitConverter.GetBytes(1UI)), Block(24, BitConverter.GetBytes(2UI))))
+        Dim cert() As Byte = Block(10, DppString(4, "Old owner"), Block(6, Enumerable.Range(0, 16).Select(Function(i) CByte(i * 17)).ToArray))
+        Dim material() As Byte = Block(15, BitConverter.GetBytes(1UI), Block(18, DppString(4, "rail"), DppString(19, "TexDiff"), DppString(20, "MipLinear"), DppString(21, "rail.ace"), Block(22, BitConverter.GetBytes(-5)), Block(23, BitConverter.GetBytes(1UI)), Block(24, BitConverter.GetBytes(2UI)), Block(25, BitConverter.GetBytes(-0.5F))))
         Dim vertices() As Byte = Block(42, BitConverter.GetBytes(3UI), DppVertex(-0.8F, 0.2F, 0, False), DppVertex(-0.7F, 0.2F, 1, True), DppVertex(0.7F, 0.2F, 0, False))
-        Dim extrusion() As Byte = Block(30, DppString(4, "left"), DppString(18, "rail"), Block(35, BitConverter.GetBytes(8.0F)), Block(38, BitConverter.GetBytes(1.0F)), Block(39, BitConverter.GetBytes(2.0F)), vertices)
+        Dim extrusion() As Byte = Block(30, DppString(4, "left"), DppString(18, "rail"), Block(41, {CByte(3)}), Block(35, BitConverter.GetBytes(8.0F)), Block(38, BitConverter.GetBytes(1.0F)), Block(39, BitConverter.GetBytes(2.0F)), vertices)
         Dim parts() As Byte = Block(16, BitConverter.GetBytes(1UI), Block(26, DppString(4, "rails"), Block(29, BitConverter.GetBytes(1UI), extrusion)))
         Dim objects() As Byte = Block(51, BitConverter.GetBytes(2UI), DppObject("track", "", "rails"), DppObject("left_rail", "track", "rails"))
         Dim levels() As Byte = Block(17, BitConverter.GetBytes(1UI), Block(58, DppString(4, "near"), Block(59, BitConverter.GetBytes(250.0F)), Block(60, {CByte(100)}), objects))
         Dim profile() As Byte = Block(13, DppString(3, "classic"), DppString(4, "Classic"), material, parts, levels)
-        Dim data() As Byte = Block(1, head, Block(12, BitConverter.GetBytes(1UI), profile))
+        Dim data() As Byte = Block(1, head, cert, Block(12, BitConverter.GetBytes(1UI), profile))
         Dim header(15) As Byte
         header(0) = &HFF : header(1) = &HFE
         BitConverter.GetBytes(CUInt(data.Length)).CopyTo(header, 8)
@@ -78,6 +79,7 @@ Public Class ProfileTests
         Assert.True(packages.GetPackageById("hill").IsBinary)
         Assert.Equal("Classic", packages.GetProfileByRef("old.classic").Title.Title.value)
         Assert.Null(packages.GetProfileByRef("sample"))
+        Assert.Null(packages.GetProfileByRef("nothere.plain"))
 
         Dim wide As Profile = packages.GetProfileByRef("sample.wide")
         Assert.True(wide.IsBuilt)
@@ -175,6 +177,19 @@ Public Class ProfileTests
         Dim again As New PackageFile
         again.Load(Path.Combine(folder, "text.profile"))
         Assert.Equal(original, again.package.WriteToText())
+        ' The compressed form records the length of exactly the data it holds.
+        Dim writer As New MstsBinWriter
+        writer.writeProfileHeader()
+        writer.WriteParameter(text.package)
+        Dim saved() As Byte = System.IO.File.ReadAllBytes(Path.Combine(folder, "binary.profile"))
+        Assert.Equal(CUInt(writer.basestream.Length), BitConverter.ToUInt32(saved, 2))
+
+        ' A parts block's drop is written, and an object's protect read, as the other blocks' are.
+        Dim kept As New PackageFile
+        kept.Load(WriteUnicode(folder, "kept.profile", "package kept (", "profile a ( parts ( drop ( ) ) detail_levels ( detail_level near ( object track ( protect ( ) part ( bed ) ) ) ) )", ")"))
+        Dim keptText As String = kept.package.WriteToText()
+        Assert.Contains("drop ( )", keptText)
+        Assert.Contains("part ( bed )", keptText)
     End Sub
 
     <Fact>
@@ -185,6 +200,16 @@ Public Class ProfileTests
         legacy.LoadDpp(file)
         Assert.Equal(data, System.IO.File.ReadAllBytes(file & ".bin"))
         Assert.Contains("Old track", System.IO.File.ReadAllText(file & ".txt", System.Text.Encoding.Unicode))
+        Dim written As String = System.IO.File.ReadAllText(file & ".txt", System.Text.Encoding.Unicode)
+        Assert.Contains("key ( 00112233445566778899aabbccddeeff )", written)
+        Assert.Contains("unknown41 ( 03 )", written)
+        ' An extrusion holding unknown41, as that text does, reads back.
+        Dim reader As New MstsUniReader
+        reader.OpenReadBytes("extrusion.txt", "-"c, ChrW(0), System.Text.Encoding.Unicode.GetBytes(ChrW(&HFEFF) & "extrusion ( unknown41 ( 03 ) uscale ( 1 ) )"))
+        Dim extrusion As New dppPackage.dppExtrusion
+        reader.ReadParameter(reader.PeekStart, extrusion)
+        Assert.Empty(reader.errors.errorList)
+        Assert.Equal(CByte(3), extrusion.smoothGroup.group.value)
 
         Dim package As ProfilePackage = legacy.package
         Assert.Equal("old", package.Tag)
@@ -200,10 +225,12 @@ Public Class ProfileTests
         Assert.Equal(-5, rail.Lighting.ToInt)
         Assert.Equal(1UI, CUInt(rail.AlphaTestMode.ToUint))
         Assert.Equal(2UI, rail.ZbufferMode.ToUint)
+        Assert.Equal(-0.5F, rail.MipMapLodBias.Bias.value)
         Dim left As Profile.PartExtrusion = classic.Parts.Part("rails").Extrusion("left")
         Assert.Equal("rail", left.Material.MatName.value)
         Assert.Equal(2.0F, left.VScale.Length.value)
         Assert.Equal(8.0F, left.MaxSegLength.Length.value)
+        Assert.Equal(CByte(3), left.SmoothGroup.Group.value)
         ' The break ends the first run of vertices after the second one.
         Assert.Equal({2, 1}, left.Vertices.Select(Function(v) v.Vertex.Count).ToArray)
         Assert.Equal(0.7F, left.Vertices(1).Vertex(0).X)
@@ -253,6 +280,36 @@ Public Class ProfileTests
         Next
     End Sub
 
+    <Fact>
+    Public Sub ShapeGenerationSkipsEmptyLevelsAndKeepsItsSpacing()
+        Dim folder As String = NewFolder()
+        WriteUnicode(folder, "gen.profile", "package gen (", "profile rules (",
+            "materials ( material m ( image ( m.ace ) shader_name ( TexDiff ) texture_filter_name ( MipLinear ) ) )",
+            "parts (",
+            "part fine ( extrusion strip ( material ( m ) u_scale ( 1 ) v_scale ( 1 ) max_seg_len ( 0.25 ) vertices ( vertex ( point ( 0 0 ) uv_point ( 0 0 ) ) vertex ( point ( 1 0 ) uv_point ( 1 0 ) ) ) ) )",
+            "part posts ( shape_array post ( material ( m ) interval ( 10 ) offset ( 0 ) vertices ( vertex ( point ( 0 0 0 ) uv_point ( 0 0 ) ) vertex ( point ( 0 1 0 ) uv_point ( 0 1 ) ) vertex ( point ( 0.1 0 0 ) uv_point ( 1 0 ) ) ) ) )",
+            ")",
+            "detail_levels (",
+            "detail_level none ( detail_distance ( 100 ) detail_quality ( 100 ) object track ( ) )",
+            "detail_level near ( detail_distance ( 300 ) detail_quality ( 100 ) object track ( sub_object_id ( 1 ) part ( fine ) part ( posts ) ) )",
+            ")", ")", ")")
+        Dim packages As New ProfilePackages
+        packages.Load(folder)
+        Dim trackPath As New DynTrackPath
+        trackPath.AddStraight(23)
+        trackPath.AddStraight(20)
+        Dim shape As MstsShape = New ShapeGenerator().GenerateShape(packages.GetProfileByRef("gen.rules"), trackPath, "gen.rules").shape
+
+        ' The first level has nothing in it and is left out; the next one stays.
+        Dim levels = shape.lod_controls.lod_control(0).distance_levels.distance_level.Values
+        Assert.Equal({300.0F}, levels.Select(Function(l) l.distance_level_header.dlevel_selection.distance.value).ToArray)
+        ' Posts stand every 10 m from the path start, across the joint at 23 m.
+        Dim points = shape.points.pointList
+        Assert.Equal({0.0F, 10.0F, 20.0F, 30.0F, 40.0F}, points.Where(Function(p) p.y.value = 1).Select(Function(p) p.z.value).Distinct.OrderBy(Function(z) z).ToArray)
+        ' Segments of 0.25 m: 93 edges along the first straight, 81 along the second, one shared.
+        Assert.Equal(173, points.Where(Function(p) p.x.value = 1).Select(Function(p) p.z.value).Distinct.Count)
+    End Sub
+
     Private Shared Sub CheckTrackShape(ByVal shape As MstsShape)
         Dim levels = shape.lod_controls.lod_control(0).distance_levels.distance_level.Values
         ' The first level gains half the path length, rounded: 300 + 37 \ 2.
@@ -266,6 +323,14 @@ Public Class ProfileTests
 
         Dim points = shape.points.pointList
         Assert.Contains(points, Function(p) p.x.value = -0.79F And p.y.value = 0.2F And p.z.value = 0)
+        ' Along the straight, the left rail's two faces meet at its top, where the normal is the
+        ' even sum of both: straight up.
+        Dim top = levels.First.sub_objects.sub_object.Values.Single.vertices.vertex.Where(Function(v) points(v.pointIdx.value).x.value = -0.75F And points(v.pointIdx.value).y.value = 0.35F And points(v.pointIdx.value).z.value > 0 And points(v.pointIdx.value).z.value < 20).ToArray
+        Assert.NotEmpty(top)
+        For Each v In top
+            Dim n = shape.normals.vector(v.normalIdx.value)
+            Assert.Equal({0.0F, 1.0F, 0.0F}, {n.x.value, n.y.value, n.z.value})
+        Next
         ' The ballast's left edge at the end of the curve: 98 m from its centre, turned 10 degrees.
         Dim endX As Double = -100 + 98 * Math.Cos(Math.PI / 18)
         Dim endZ As Double = 20 + 98 * Math.Sin(Math.PI / 18)
