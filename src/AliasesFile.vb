@@ -5,7 +5,7 @@ Public Class AliasesFile
 
     Public Sub Load(ByVal filename As String)
         fFileName = filename
-        Dim fstream As New IO.FileStream(filename, IO.FileMode.Open)
+        Dim fstream As New IO.FileStream(filename, IO.FileMode.Open, IO.FileAccess.Read)
         'Read first two bytes to get type
         Dim intch As Integer = fstream.ReadByte()
         Dim intch2 As Integer = fstream.ReadByte()

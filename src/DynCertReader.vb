@@ -138,7 +138,7 @@ Public Class DynCertReader
     Public Overrides Sub OpenRead(ByVal filename As String, ByVal fileType As Char, ByVal fileVer As Char)
         fFileName = filename
         ' open file
-        Dim fstream As New FileStream(filename, FileMode.Open)
+        Dim fstream As New FileStream(filename, FileMode.Open, FileAccess.Read)
 
         ' The whole file is copied into memory, so it is closed at once and Position can move
         ' freely.

@@ -18,7 +18,7 @@ Public Class MstsBinReader
     Public Overrides Function Peek() As Integer
         Dim result As Integer
         result = basestream.ReadByte
-        basestream.Position -= 1
+        If result > -1 Then basestream.Position -= 1
         Return result
     End Function
 
@@ -152,7 +152,7 @@ Public Class MstsBinReader
         fFileName = filename
 
         'load stream with file
-        Dim ReadStream As New System.IO.FileStream(filename, System.IO.FileMode.Open)
+        Dim ReadStream As New System.IO.FileStream(filename, System.IO.FileMode.Open, System.IO.FileAccess.Read)
         basestream = New MemoryStream
         Dim buffer() As Byte
         ReDim buffer(CInt(ReadStream.Length - 1))

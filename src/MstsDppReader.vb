@@ -18,7 +18,7 @@ Public Class MstsDppReader
     Public Overrides Function Peek() As Integer
         Dim result As Integer
         result = basestream.ReadByte
-        basestream.Position -= 1
+        If result > -1 Then basestream.Position -= 1
         Return result
     End Function
 
@@ -291,7 +291,7 @@ Public Class MstsDppReader
         fFileName = filename
 
         'load stream with file
-        Dim ReadStream As New System.IO.FileStream(filename, System.IO.FileMode.Open)
+        Dim ReadStream As New System.IO.FileStream(filename, System.IO.FileMode.Open, System.IO.FileAccess.Read)
         ' The whole file is read into memory, and FileMode.Open throws if the file is missing.
         basestream = New MemoryStream
         Dim buffer() As Byte

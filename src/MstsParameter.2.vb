@@ -161,10 +161,9 @@ Public Class MstsFloat
 
     Public Sub Parse(ByVal text As String)
         Try
-            ' Single.Parse uses the current culture, so the accepted decimal separator depends on
-            ' the machine settings. A failed parse is swallowed and keeps the previous value and
-            ' null flag.
-            fValue = Single.Parse(text, Globalization.NumberStyles.Float)
+            ' The decimal separator is a point whatever the machine's culture, as in the files. A
+            ' failed parse is swallowed and keeps the previous value and null flag.
+            fValue = Single.Parse(text, Globalization.NumberStyles.Float, Globalization.CultureInfo.InvariantCulture)
         Catch ex As Exception
         End Try
 
@@ -176,8 +175,8 @@ Public Class MstsFloat
     End Sub
 
     Public Overrides Function ToString() As String
-        ' Also formatted with the current culture.
-        Return fValue.ToString
+        ' Also formatted with the invariant culture.
+        Return fValue.ToString(Globalization.CultureInfo.InvariantCulture)
     End Function
 
 End Class

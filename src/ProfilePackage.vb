@@ -22,7 +22,7 @@ Public Class PackageFile
   ''' Returns "UT", "CB" or "??". For a "UT" file this also loads the file into package.
   ''' </summary>
   Public Function GetFileType(ByVal filename As String) As String
-    Dim filestream As New System.IO.FileStream(filename, IO.FileMode.Open)
+    Dim filestream As New System.IO.FileStream(filename, IO.FileMode.Open, IO.FileAccess.Read)
     GetFileType = "??"
     ' VB's And evaluates both sides, so both ReadByte calls always run and the stream ends at
     ' position 2 either way.
@@ -45,7 +45,7 @@ Public Class PackageFile
   ''' </summary>
   Public Sub Load(ByVal filename As String)
     fFileName = filename
-    Dim filestream As New System.IO.FileStream(filename, IO.FileMode.Open)
+    Dim filestream As New System.IO.FileStream(filename, IO.FileMode.Open, IO.FileAccess.Read)
     If filestream.ReadByte = 255 And filestream.ReadByte = 254 Then
       filestream.Close()
       fFormat = "UT"
@@ -97,7 +97,7 @@ Public Class PackageFile
   ''' </summary>
   Public Sub LoadDpp(ByVal filename As String)
     fFileName = filename
-    Dim filestream As New System.IO.FileStream(filename, IO.FileMode.Open)
+    Dim filestream As New System.IO.FileStream(filename, IO.FileMode.Open, IO.FileAccess.Read)
     If filestream.ReadByte = 255 And filestream.ReadByte = 254 Then
       filestream.Position = 8
       Dim aBytes2(3) As Byte
@@ -300,14 +300,13 @@ Public Class PackageFile
             part.Material.SetAbsent()
           End If
           If Not e.uScale.IsNull Then
-            ' CSng parses the text with the current culture.
-            part.UScale.Length.value = CSng(e.uScale.uscale.ToString)
+            part.UScale.Length.value = e.uScale.uscale.value
             part.UScale.SetPresent()
           Else
             part.UScale.SetAbsent()
           End If
           If Not e.vScale.IsNull Then
-            part.VScale.Length.value = CSng(e.vScale.vscale.ToString)
+            part.VScale.Length.value = e.vScale.vscale.value
             part.VScale.SetPresent()
           Else
             part.VScale.SetAbsent()

@@ -29,9 +29,11 @@ Public Class Tokens
     ''' <summary>Clears token list</summary>
     Public Sub Clear()
 
-        ' Both maps are cleared together so that name and id lookups always agree.
+        ' Both maps are cleared together so that name and id lookups always agree, and automatic
+        ' ids start again from 1.
         fTokenDict1.Clear()
         fTokenDict2.Clear()
+        fLastId = 0
     End Sub
 
     ''' <summary>

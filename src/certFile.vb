@@ -22,7 +22,7 @@ Public Class certFile
     End Function
     Public Sub Load(ByVal filename As String)
         fFileName = filename
-        Dim fstream As New FileStream(filename, FileMode.Open)
+        Dim fstream As New FileStream(filename, FileMode.Open, FileAccess.Read)
         Dim b(1) As Byte
 
         fstream.Position = 8

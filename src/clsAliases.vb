@@ -22,8 +22,8 @@ Public Class AliasesSet
                     Dim value As New AliasesAlias
                     value.ReadFromStream(t1, stream)
                     ' The key is the lower-cased shape name with its ".s" suffix, so a second
-                    ' alias for the same shape in any letter case makes Dictionary.Add throw.
-                    Items.Add(LCase(value.ShapeName.ToString), value)
+                    ' alias for the same shape in any letter case replaces the first.
+                    Items(LCase(value.ShapeName.ToString)) = value
                 Case Else
                     ' An unknown child stops reading this block, and aliases read so far are
                     ' kept.
@@ -101,10 +101,10 @@ Public Class AliasesSet
         Public Overrides Sub readcontentfromstream(ByVal stream As MstsStreamReader)
             stream.ReadString(ShapeName)
             stream.ReadString(AliasName)
-            ' Right is case-sensitive; for example, "tree" becomes "tree.s" while "tree.s" is
-            ' left as it is.
-            If Right(ShapeName.value, 2) <> ".s" Then ShapeName.value &= ".s"
-            If Right(AliasName.value, 2) <> ".s" Then AliasName.value &= ".s"
+            ' In any letter case; for example, "tree" becomes "tree.s" while "tree.s" and
+            ' "TREE.S" are left as they are.
+            If LCase(Right(ShapeName.value, 2)) <> ".s" Then ShapeName.value &= ".s"
+            If LCase(Right(AliasName.value, 2)) <> ".s" Then AliasName.value &= ".s"
         End Sub
         Public Overrides Sub WriteContentToStream(ByVal stream As MstsStreamWriter, ByVal indent As Byte)
             stream.WriteString(ShapeName)

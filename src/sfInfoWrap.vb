@@ -36,8 +36,8 @@ Public Class TsectionFile
         Do While readStream.Position < readStream.basestream.Length - 2
             Dim tok As MstsToken = readStream.PeekStart
             Select Case tok.Name
-                ' These blocks are skipped and not stored, so SaveUnicode does not write them
-                ' back.
+                ' These blocks, and any other than the two below, are skipped and not stored, so
+                ' SaveUnicode does not write them back.
                 Case "_info", "_skip"
                     tok = readStream.ReadStart
                     readStream.SkipBlock()
@@ -46,6 +46,10 @@ Public Class TsectionFile
                     readStream.ReadParameter(tok, TrackSections)
                 Case "TrackShapes"
                     readStream.ReadParameter(tok, TrackShapes)
+                Case Else
+                    tok = readStream.ReadStart
+                    readStream.SkipBlock()
+                    readStream.ReadEnd(tok)
             End Select
             readStream.SkipWhiteSpace()
         Loop

@@ -20,6 +20,24 @@ Public Class FoundationTests
         Assert.Equal(3UI, unknown.Length)
         table.Add("my_block")
         Assert.Equal("my_block", table.GetTokenById(table.GetTokenByName("owner_key").ID + 1UI, 0, 0).Name)
+        ' A second Initialise gives the same ids as the first.
+        table.Initialise()
+        Assert.Equal(2UI, table.GetTokenByName("point").ID)
+        Assert.Equal("shader_names", table.GetTokenById(&H48UI, 0, 0).Name)
+    End Sub
+
+    <Fact>
+    Public Sub FloatsUseAPointWhateverTheCulture()
+        Dim culture As Globalization.CultureInfo = Threading.Thread.CurrentThread.CurrentCulture
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("de-DE")
+        Try
+            Dim value As New MstsFloat("x")
+            value.Parse("2.5")
+            Assert.Equal(2.5F, value.value)
+            Assert.Equal("2.5", value.ToString)
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = culture
+        End Try
     End Sub
 
     <Fact>
@@ -110,7 +128,10 @@ Public Class FoundationTests
         System.IO.File.WriteAllBytes(file, header.Concat(Packed(payload)).Concat(md5).ToArray)
 
         Dim cert As New certFile
-        cert.Load(file)
+        ' Opened for reading only, so a file that another reader holds open loads too.
+        Using New FileStream(file, FileMode.Open, FileAccess.Read, FileShare.Read)
+            cert.Load(file)
+        End Using
         Assert.Equal("K-1234", cert.cert.certKey.key.value)
         Assert.Equal("Ann Smith", cert.cert.certOwner.owner.value)
         Assert.Equal("ann@example.org", cert.cert.certEmail.email.value)

@@ -20,6 +20,7 @@ Public Class TrackSectionTests
             t & t & "SectionCurve ( 500 -2.5 )",
             t & ")",
             ")",
+            "TrackObstacles ( 1 ( ""kept out"" ) )",
             "TrackShapes ( 40000",
             t & "TrackShape ( 10",
             t & t & "FileName ( A1t10mStrt.s )",
@@ -36,7 +37,8 @@ Public Class TrackSectionTests
             t & ")",
             ")")
         Dim tsection As New TsectionFile
-        tsection.LoadUnicode(file)
+        ' A block it does not know is skipped, and the load ends.
+        Assert.True(System.Threading.Tasks.Task.Run(Sub() tsection.LoadUnicode(file)).Wait(TimeSpan.FromSeconds(30)))
         CheckTsection(tsection)
         Dim saved As String = Path.Combine(folder, "saved.dat")
         tsection.SaveUnicode(saved)
