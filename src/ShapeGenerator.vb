@@ -429,11 +429,17 @@ Public Class ShapeGenerator
                         u3 = arrayPart.Vertices(j).Vertex(k + 2).UVPoint.U.value
                         v3 = arrayPart.Vertices(j).Vertex(k + 2).UVPoint.V.value
 
-                        ' Copies are shifted only along the third mesh coordinate, by arrayPos +
-                        ' origin_y. x is neither rotated with the section nor moved by origin_x.
-                        z1 = z1 + arrayPos + origin_y
-                        z2 = z2 + arrayPos + origin_y
-                        z3 = z3 + arrayPos + origin_y
+                        ' Copies stand arrayPos along the section, turned by its heading and moved
+                        ' to its origin, as the extrusions are.
+                        Dim rot_x1 As Single = cos_rotation * x1 - sin_rotation * (z1 + arrayPos) + origin_x
+                        Dim rot_x2 As Single = cos_rotation * x2 - sin_rotation * (z2 + arrayPos) + origin_x
+                        Dim rot_x3 As Single = cos_rotation * x3 - sin_rotation * (z3 + arrayPos) + origin_x
+                        z1 = sin_rotation * x1 + cos_rotation * (z1 + arrayPos) + origin_y
+                        z2 = sin_rotation * x2 + cos_rotation * (z2 + arrayPos) + origin_y
+                        z3 = sin_rotation * x3 + cos_rotation * (z3 + arrayPos) + origin_y
+                        x1 = rot_x1
+                        x2 = rot_x2
+                        x3 = rot_x3
 
 
                         'Create the triangle
@@ -743,17 +749,16 @@ Public Class ShapeGenerator
         For Each arrayPart As Profile.PartArray In part.Array.Values
             Dim arrayInterval As Single = arrayPart.Interval.Length.value
             Dim arrayOffset As Single = arrayPart.Offset.Length.value
-            ' Starts at 0, so the reduction loop below never runs and the first copy sits at the
-            ' offset.
-            Dim nextArrayPos As Single = 0
+            ' As on a straight, the first copy goes where the spacing from the path start falls
+            ' next.
+            Dim nextArrayPos As Single = dist
             Do While (nextArrayPos - arrayInterval > 0)
                 nextArrayPos -= arrayInterval
             Loop
+            If nextArrayPos > 0 And nextArrayPos < arrayInterval Then nextArrayPos = arrayInterval - nextArrayPos
             nextArrayPos += arrayOffset
 
-            ' Curve sections restart the spacing at their own start plus the offset, with no
-            ' dependence on dist. A zero interval makes this loop endless whenever the offset is
-            ' at most length.
+            ' A zero interval makes this loop endless whenever the offset is at most length.
             For arrayPos As Single = nextArrayPos To length Step arrayInterval
 
                 'Gen array triangles

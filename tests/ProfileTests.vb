@@ -297,17 +297,23 @@ Public Class ProfileTests
         packages.Load(folder)
         Dim trackPath As New DynTrackPath
         trackPath.AddStraight(23)
+        trackPath.AddCurve(100, 10)
         trackPath.AddStraight(20)
         Dim shape As MstsShape = New ShapeGenerator().GenerateShape(packages.GetProfileByRef("gen.rules"), trackPath, "gen.rules").shape
 
         ' The first level has nothing in it and is left out; the next one stays.
         Dim levels = shape.lod_controls.lod_control(0).distance_levels.distance_level.Values
         Assert.Equal({300.0F}, levels.Select(Function(l) l.distance_level_header.dlevel_selection.distance.value).ToArray)
-        ' Posts stand every 10 m from the path start, across the joint at 23 m.
+        ' Posts stand every 10 m of the 63.45 m path, across both joints and around the curve.
         Dim points = shape.points.pointList
-        Assert.Equal({0.0F, 10.0F, 20.0F, 30.0F, 40.0F}, points.Where(Function(p) p.y.value = 1).Select(Function(p) p.z.value).Distinct.OrderBy(Function(z) z).ToArray)
-        ' Segments of 0.25 m: 93 edges along the first straight, 81 along the second, one shared.
-        Assert.Equal(173, points.Where(Function(p) p.x.value = 1).Select(Function(p) p.z.value).Distinct.Count)
+        Dim posts = points.Where(Function(p) p.y.value = 1).OrderBy(Function(p) p.z.value).ToArray
+        Assert.Equal(7, posts.Length)
+        Assert.Equal({0.0F, 0.0F}, {posts(0).x.value, posts(0).z.value})
+        For i As Integer = 1 To posts.Length - 1
+            Assert.Equal(10, Math.Sqrt((posts(i).x.value - posts(i - 1).x.value) ^ 2 + (posts(i).z.value - posts(i - 1).z.value) ^ 2), 2)
+        Next
+        ' Segments of 0.25 m: 93 edges along the first straight.
+        Assert.Equal(93, points.Where(Function(p) p.x.value = 1).Select(Function(p) p.z.value).Distinct.Count)
     End Sub
 
     Private Shared Sub CheckTrackShape(ByVal shape As MstsShape)
