@@ -86,7 +86,7 @@ Public Class AceFile
         ' message box, after which the texture stays empty or partly filled.
         texture = New MstsTexture
         readStream = New MstsUniReader
-        readStream.OpenReadBytes(fileName, "w"c, "0"c, bytes)
+        readStream.OpenReadBytes(fileName, "s"c, "1"c, bytes)
         Try
             Dim token As MstsToken = readStream.PeekStart()
             readStream.ReadParameter(token, texture)
