@@ -2852,7 +2852,7 @@ Public Class Profile
             Next
 
             ' and all the named lods
-            For Each thisLodObject In LodObject.c.Values
+            For Each thisLodObject In LodObject.Children.Values
                 ' Only one level of named child objects is rebuilt. Their own children and
                 ' origins are not copied.
                 Dim newLodObject As New LodObject
@@ -2865,7 +2865,7 @@ Public Class Profile
                 For Each objectDropPart In thisLodObject.DropPart
                     newLodObject.DropPart.Add(objectDropPart)
                 Next
-                newLod.LodObject.c.Add(newLodObject.Tag, newLodObject)
+                newLod.LodObject.Children.Add(newLodObject.Tag, newLodObject)
             Next
 
             Return newLod
@@ -2988,7 +2988,7 @@ Public Class Profile
         ''' Named child objects keyed by tag. A second child with the same tag makes
         ''' Dictionary.Add throw ArgumentException and stops the read.
         ''' </summary>
-        Public c As Dictionary(Of String, LodObject) = New Dictionary(Of String, LodObject)
+        Public Children As Dictionary(Of String, LodObject) = New Dictionary(Of String, LodObject)
         Public Comments As List(Of MstsComment) = New List(Of MstsComment)
 
         Sub New()
@@ -3006,7 +3006,7 @@ Public Class Profile
         Public ReadOnly Property isBuilt() As Boolean
             Get
                 Dim fBuilt As Boolean = True
-                For Each thisLod As LodObject In c.Values
+                For Each thisLod As LodObject In Children.Values
                     If Not (thisLod.isBuilt) Then
                         fBuilt = False
                     End If
@@ -3072,7 +3072,7 @@ Public Class Profile
                     Case "object"
                         Dim newSubLogObject As New LodObject
                         newSubLogObject.ReadFromStream(newToken, stream)
-                        c.Add(newSubLogObject.Tag, newSubLogObject)
+                        Children.Add(newSubLogObject.Tag, newSubLogObject)
 
                     Case Else
                         Me.ParserUnexpectedChild(newToken, stream)
@@ -3094,7 +3094,7 @@ Public Class Profile
             For Each objectDropPart In DropPart
                 objectDropPart.WriteToStream(stream, indent)
             Next
-            For Each thisLogObject In c.Values
+            For Each thisLogObject In Children.Values
                 thisLogObject.WriteToStream(stream, indent)
             Next
         End Sub
@@ -3161,20 +3161,20 @@ Public Class Profile
                     Next
 
                     ' sub object
-                    For Each childLodObject In lo.c.Values
+                    For Each childLodObject In lo.Children.Values
                         ' A child object found in both trees is merged when the local one has
                         ' no drop, and removed when it has one. A source child with no local
                         ' match is created under the source tag and merged recursively, so
                         ' whole sub-trees are brought in.
-                        If c.ContainsKey(childLodObject.Tag) Then
+                        If Children.ContainsKey(childLodObject.Tag) Then
                             ' existing child object- check for inheritance
                             ' this ensures loose ends are converted to subsequent lod facets if required
-                            If (c(childLodObject.Tag).Drop.IsNull) Then
+                            If (Children(childLodObject.Tag).Drop.IsNull) Then
                                 ' no drop, so inherit source lod object
-                                c(childLodObject.Tag).InheritObject(childLodObject)
+                                Children(childLodObject.Tag).InheritObject(childLodObject)
                             Else
                                 ' drop - so ignore this child object
-                                c.Remove(childLodObject.Tag)
+                                Children.Remove(childLodObject.Tag)
                             End If
                         Else
                             ' not an existing child object so inherit whole child object
@@ -3183,7 +3183,7 @@ Public Class Profile
                             newChildLodObject.SetPresent()
                             ' inherit source lod object
                             newChildLodObject.InheritObject(childLodObject)
-                            c.Add(childLodObject.Tag, newChildLodObject)
+                            Children.Add(childLodObject.Tag, newChildLodObject)
                         End If
                     Next
                 End If

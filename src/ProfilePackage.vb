@@ -409,7 +409,7 @@ Public Class PackageFile
             pdl.LodObject.Part.AddRange(obj.Part)
           Else
             ' Objects that have a parent become children keyed by their title.
-            pdl.LodObject.c.Add(obj.Token.Tag, obj)
+            pdl.LodObject.Children.Add(obj.Token.Tag, obj)
           End If
         Next
         prof.Lods.Add(pdl)

@@ -118,7 +118,7 @@ Public Class ShapeGenerator
             Next
             ' Child objects keep their own origin and sub-object id and name the top-level object
             ' as their parent.
-            For Each subobject As Profile.LodObject In detail.LodObject.c.Values
+            For Each subobject As Profile.LodObject In detail.LodObject.Children.Values
                 For Each partName As String In subobject.Part.ConvertAll(Function(u) u.PartName.value)
                     If fProfile.Parts(partName) Then
                         Dim part As Profile.ProfilePart = fProfile.Parts.Part(partName)
@@ -481,7 +481,7 @@ Public Class ShapeGenerator
                     MsgBox("Unknown part '" + partName + "'")
                 End If
             Next
-            For Each subobject As Profile.LodObject In detail.LodObject.c.Values
+            For Each subobject As Profile.LodObject In detail.LodObject.Children.Values
                 For Each partName As String In subobject.Part.ConvertAll(Function(u) u.PartName.value)
                     If fProfile.Parts(partName) Then
                         Dim part As Profile.ProfilePart = fProfile.Parts.Part(partName)

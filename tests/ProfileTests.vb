@@ -240,7 +240,7 @@ Public Class ProfileTests
         Assert.Equal(100UI, near.Quality.perc.value)
         Assert.Equal("track", near.LodObject.Tag)
         Assert.Equal(1.0F, near.LodObject.Origin.Y.value)
-        Assert.Equal("rails", near.LodObject.c("left_rail").Part.Single.PartName.value)
+        Assert.Equal("rails", near.LodObject.Children("left_rail").Part.Single.PartName.value)
 
         ' Saved as text, the converted package reads back with the same codes, and a shape from
         ' it carries them, cut into the extrusion's own 8 m segments.
