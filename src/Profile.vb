@@ -290,8 +290,7 @@ Public Class Profile
         Public Function Copy() As ProfileMaterials
             Dim newProfileMaterials As ProfileMaterials = New ProfileMaterials()
             For Each thisMaterial As ProfileMaterial In Material.Values
-                Dim newMaterial As ProfileMaterial = New ProfileMaterial
-                newMaterial = thisMaterial.Copy
+                Dim newMaterial As ProfileMaterial = thisMaterial.Copy
                 newProfileMaterials.Material.Add(newMaterial.Tag, newMaterial)
             Next
             Return newProfileMaterials
@@ -460,8 +459,7 @@ Public Class Profile
         Public Function Copy() As ProfileParts
             Dim newProfileParts As New ProfileParts
             For Each thisPart As ProfilePart In Part.Values
-                Dim newPart As New ProfilePart
-                newPart = thisPart.Copy
+                Dim newPart As ProfilePart = thisPart.Copy
                 newProfileParts.Part.Add(newPart.Tag, newPart)
             Next
             Return newProfileParts
@@ -2647,8 +2645,7 @@ Public Class Profile
         Public Function Copy() As ProfileDetailLevels
             Dim newProfileLods As ProfileDetailLevels = New ProfileDetailLevels
             For Each thisLod As ProfileDetailLevel In Lod.Values
-                Dim newLodItem As ProfileDetailLevel = New ProfileDetailLevel
-                newLodItem = thisLod.Copy
+                Dim newLodItem As ProfileDetailLevel = thisLod.Copy
                 newProfileLods.Lod.Add(newLodItem.Tag, newLodItem)
             Next
             Return newProfileLods
@@ -3070,9 +3067,9 @@ Public Class Profile
                         DropPart.Add(newObjectDropPart)
 
                     Case "object"
-                        Dim newSubLogObject As New LodObject
-                        newSubLogObject.ReadFromStream(newToken, stream)
-                        Children.Add(newSubLogObject.Tag, newSubLogObject)
+                        Dim newSubLodObject As New LodObject
+                        newSubLodObject.ReadFromStream(newToken, stream)
+                        Children.Add(newSubLodObject.Tag, newSubLodObject)
 
                     Case Else
                         Me.ParserUnexpectedChild(newToken, stream)
@@ -3094,8 +3091,8 @@ Public Class Profile
             For Each objectDropPart In DropPart
                 objectDropPart.WriteToStream(stream, indent)
             Next
-            For Each thisLogObject In Children.Values
-                thisLogObject.WriteToStream(stream, indent)
+            For Each thisLodObject In Children.Values
+                thisLodObject.WriteToStream(stream, indent)
             Next
         End Sub
 
