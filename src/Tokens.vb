@@ -8,12 +8,12 @@ Public Class Tokens
     ''' Keyed by name with the default comparer, so keys are case-sensitive. GetTokenByName falls
     ''' back to a scan for other casings.
     ''' </summary>
-    Private fTokenDict1 As Dictionary(Of String, UInteger)
+    Private fIdsByName As Dictionary(Of String, UInteger)
     ''' <summary>
-    ''' Reverse map of fTokenDict1. Add and Clear keep the two maps in step, so each stored id maps
+    ''' Reverse map of fIdsByName. Add and Clear keep the two maps in step, so each stored id maps
     ''' back to exactly one name.
     ''' </summary>
-    Private fTokenDict2 As Dictionary(Of UInteger, String)
+    Private fNamesById As Dictionary(Of UInteger, String)
 
     ''' <summary>
     ''' The id most recently stored by Add, whether given or generated. The next automatic id is
@@ -22,8 +22,8 @@ Public Class Tokens
     Private fLastId As UInteger = 0
 
     Public Sub New()
-        fTokenDict1 = New Dictionary(Of String, UInteger)
-        fTokenDict2 = New Dictionary(Of UInteger, String)
+        fIdsByName = New Dictionary(Of String, UInteger)
+        fNamesById = New Dictionary(Of UInteger, String)
     End Sub
 
     ''' <summary>Clears token list</summary>
@@ -31,8 +31,8 @@ Public Class Tokens
 
         ' Both maps are cleared together so that name and id lookups always agree, and automatic
         ' ids start again from 1.
-        fTokenDict1.Clear()
-        fTokenDict2.Clear()
+        fIdsByName.Clear()
+        fNamesById.Clear()
         fLastId = 0
     End Sub
 
@@ -46,8 +46,8 @@ Public Class Tokens
         End If
         ' Dictionary.Add throws ArgumentException on an exact-case duplicate name, and
         ' ArgumentNullException on Nothing, before fLastId moves.
-        fTokenDict1.Add(name, id)
-        fTokenDict2.Add(id, name)
+        fIdsByName.Add(name, id)
+        fNamesById.Add(id, name)
         ' The counter follows explicit ids as well as automatic ones, so an explicit id restarts
         ' the sequence. For example, Add("shape", &H47) makes the next Add("shader_names") get
         ' &H48.
@@ -63,12 +63,12 @@ Public Class Tokens
         Dim id As UInteger = 0
         Dim token As String = "?"
         ' A correctly cased name is found by a direct hash lookup, avoiding the linear scan below.
-        If fTokenDict1.ContainsKey(name) Then
+        If fIdsByName.ContainsKey(name) Then
             token = name
         Else
             ' The scan is linear over every key. The first key whose lower-case form matches is
             ' taken, in the dictionary's enumeration order.
-            For Each tok As String In fTokenDict1.Keys
+            For Each tok As String In fIdsByName.Keys
                 If LCase(tok) = LCase(name) Then
                     token = tok
                     Exit For
@@ -77,7 +77,7 @@ Public Class Tokens
         End If
         ' "?" is the not-found marker, so id is read only after a real key has been chosen.
         If token <> "?" Then
-            id = fTokenDict1(token)
+            id = fIdsByName(token)
         End If
 
         ' For names starting with "_", the returned name is always the caller's text in lower
@@ -104,7 +104,7 @@ Public Class Tokens
         Try
             ' The indexer throws KeyNotFoundException for an id not in the table, which the Catch
             ' turns into the fallback name.
-            token = fTokenDict2(id)
+            token = fNamesById(id)
         Catch ex As Exception
             ' Any exception from the lookup ends up here, so every failure gives the decimal text
             ' of the id.
