@@ -13,7 +13,6 @@ Public Class ShapeGenerator
     ''' mesh.
     ''' </summary>
     Public Function GenerateShape(profile As Profile, path As DynTrackPath, ref As String) As ShapeFile
-        fProfile = New Profile
         fProfile = profile
         fShapeFile = New ShapeFile
         fMesh = New Mesh
@@ -38,7 +37,7 @@ Public Class ShapeGenerator
             ' Items with this SectionIdx produce no geometry and leave the pose and dist
             ' unchanged. idx still advances, so if such an item is first or last, no section
             ' receives the start or end flag.
-            If item.SectionIdx = &HFFFFFFFFUL Then
+            If item.SectionIdx = UInt32.MaxValue Then
             ElseIf item.isCurve Then
                 ' The section is built from the pose at its start, and the pose is advanced only
                 ' after this call. idx = 0 and idx = Count - 1 request the start and end caps; a
@@ -193,8 +192,8 @@ Public Class ShapeGenerator
                                 v_off -= dist / vscale
                             End If
                             'Get points
-                            Dim x1, y1, x2, y2 As Single
-                            Dim z1, z2, u1, v1, z3, u2, v2 As Single
+                            Dim x1, x2 As Single
+                            Dim z1, z2 As Single
 
                             x1 = extrusion.Vertices(j).Vertex(k).Point.X.value
                             x2 = extrusion.Vertices(j).Vertex(k + 1).Point.X.value
@@ -508,14 +507,14 @@ Public Class ShapeGenerator
         Dim sin_rotation As Single = Math.Sin(rad_rotation)
         For Each extrusion As Profile.PartExtrusion In part.Extrusion.Values
             'Create Triangles
-            Dim textureLen As Single = extrusion.MinSegAngle.Angle.value
+            Dim minSegAngle As Single = extrusion.MinSegAngle.Angle.value
             Dim maxSegLength As Single = extrusion.MaxSegLength.Length.value
             If maxSegLength = 0 Then maxSegLength = 10
 
-            If textureLen < 0.01 Then textureLen = 0.01
+            If minSegAngle < 0.01 Then minSegAngle = 0.01
 
             'Vertical Length of segments
-            Dim segments As Integer = Math.Abs(angle / textureLen)
+            Dim segments As Integer = Math.Abs(angle / minSegAngle)
             If segments < 2 Then segments = 2
 
             Dim lenAngle As Single = angle / segments
