@@ -73,12 +73,12 @@ Public Class PackageFile
         ' The length arithmetic widens to Long, so a declared length of zero gives an empty
         ' buffer.
         Dim uBytes(ulen - 1) As Byte
-        Dim iType As Integer
+        Dim decompressedLength As Integer
         Dim zl As New Zlib
-        iType = zl.DeCompressBytes(cBytes, ulen, uBytes)
+        decompressedLength = zl.DeCompressBytes(cBytes, ulen, uBytes)
         ' Only output of exactly the declared length is accepted. fFormat is left unchanged on
         ' any failure.
-        If iType = ulen Then
+        If decompressedLength = ulen Then
           fFormat = "CB"
           LoadBinary(filename, uBytes)
         Else
@@ -115,10 +115,10 @@ Public Class PackageFile
         Exit Sub
       End If
       Dim uBytes(ulen - 1) As Byte
-      Dim iType As Integer
+      Dim decompressedLength As Integer
       Dim zl As New Zlib
-      iType = zl.DeCompressBytes(cBytes, ulen, uBytes)
-      If iType = ulen Then
+      decompressedLength = zl.DeCompressBytes(cBytes, ulen, uBytes)
+      If decompressedLength = ulen Then
         fFormat = "CB"
         Dim debug As New System.IO.FileStream(filename & ".bin", IO.FileMode.Create)
         debug.Write(uBytes, 0, uBytes.Length)
@@ -139,8 +139,8 @@ Public Class PackageFile
   ''' </summary>
   Public Sub ReadUnicode(ByVal filename As String, readStream As MstsUniReader)
     readStream.SkipWhiteSpace()
-    Dim itw As MstsToken = readStream.PeekStart
-    readStream.ReadParameter(itw, package)
+    Dim tok As MstsToken = readStream.PeekStart
+    readStream.ReadParameter(tok, package)
     package.SetFilename(filename)
     readStream.closeRead()
     Exit Sub
@@ -149,8 +149,8 @@ Public Class PackageFile
   Public Sub LoadUnicode(ByVal fileName As String)
     Dim uReader As New MstsUniReader
     uReader.OpenRead(fileName, "-"c, ChrW(0))
-    Dim itw As MstsToken = uReader.PeekStart
-    uReader.ReadParameter(itw, package)
+    Dim tok As MstsToken = uReader.PeekStart
+    uReader.ReadParameter(tok, package)
     package.SetFilename(fileName)
     uReader.closeRead()
     Exit Sub
@@ -159,8 +159,8 @@ Public Class PackageFile
   Public Sub LoadBinary(ByVal fileName As String, aBytes() As Byte)
     Dim bReader As New MstsBinReader
     bReader.OpenReadPackage(fileName, aBytes)
-    Dim itw As MstsToken = bReader.PeekStart
-    bReader.ReadParameter(itw, package)
+    Dim tok As MstsToken = bReader.PeekStart
+    bReader.ReadParameter(tok, package)
     package.SetFilename(fileName)
     package.SetBinary()
     bReader.closeRead()
@@ -174,8 +174,8 @@ Public Class PackageFile
     Dim bReader As New MstsDppReader
     Dim dpp As New dppPackage
     bReader.OpenReadDpp(fileName, aBytes)
-    Dim itw As MstsToken = bReader.PeekStart
-    bReader.ReadParameter(itw, dpp)
+    Dim tok As MstsToken = bReader.PeekStart
+    bReader.ReadParameter(tok, dpp)
     If bReader.errors.errorList.Count > 0 Then
       MsgBox(bReader.errors.getErrorText)
       dpp = New dppPackage
@@ -278,51 +278,51 @@ Public Class PackageFile
           ppart.Inherit.SetAbsent()
         End If
         For Each e In pp.extrusions.extrusion
-          Dim part As New Profile.PartExtrusion
-          part.SetPresent()
-          part.Token.Tag = e.title.title.ToString
+          Dim extrusion As New Profile.PartExtrusion
+          extrusion.SetPresent()
+          extrusion.Token.Tag = e.title.title.ToString
           If Not e.inherit.IsNull Then
-            part.Inherit.Ref.value = e.inherit.ref.ToString
-            part.Inherit.SetPresent()
+            extrusion.Inherit.Ref.value = e.inherit.ref.ToString
+            extrusion.Inherit.SetPresent()
           Else
-            part.Inherit.SetAbsent()
+            extrusion.Inherit.SetAbsent()
           End If
           If Not e.clearVertices.IsNull Then
-            part.ClearVertices.void.value = e.clearVertices.clear.value
-            part.ClearVertices.SetPresent()
+            extrusion.ClearVertices.void.value = e.clearVertices.clear.value
+            extrusion.ClearVertices.SetPresent()
           Else
-            part.ClearVertices.SetAbsent()
+            extrusion.ClearVertices.SetAbsent()
           End If
           If Not e.material.IsNull Then
-            part.Material.MatName.value = e.material.matId.ToString
-            part.Material.SetPresent()
+            extrusion.Material.MatName.value = e.material.matId.ToString
+            extrusion.Material.SetPresent()
           Else
-            part.Material.SetAbsent()
+            extrusion.Material.SetAbsent()
           End If
           If Not e.uScale.IsNull Then
-            part.UScale.Length.value = e.uScale.uscale.value
-            part.UScale.SetPresent()
+            extrusion.UScale.Length.value = e.uScale.uscale.value
+            extrusion.UScale.SetPresent()
           Else
-            part.UScale.SetAbsent()
+            extrusion.UScale.SetAbsent()
           End If
           If Not e.vScale.IsNull Then
-            part.VScale.Length.value = e.vScale.vscale.value
-            part.VScale.SetPresent()
+            extrusion.VScale.Length.value = e.vScale.vscale.value
+            extrusion.VScale.SetPresent()
           Else
-            part.VScale.SetAbsent()
+            extrusion.VScale.SetAbsent()
           End If
           If Not e.maxSegLen.IsNull Then
-            part.MaxSegLength.Length.value = e.maxSegLen.maxSegLen.value
-            part.MaxSegLength.SetPresent()
+            extrusion.MaxSegLength.Length.value = e.maxSegLen.maxSegLen.value
+            extrusion.MaxSegLength.SetPresent()
           Else
-            part.MaxSegLength.SetAbsent()
+            extrusion.MaxSegLength.SetAbsent()
           End If
 
           If Not e.smoothGroup.IsNull Then
-            part.SmoothGroup.Group.value = e.smoothGroup.group.value
-            part.SmoothGroup.SetPresent()
+            extrusion.SmoothGroup.Group.value = e.smoothGroup.group.value
+            extrusion.SmoothGroup.SetPresent()
           Else
-            part.SmoothGroup.SetAbsent()
+            extrusion.SmoothGroup.SetAbsent()
           End If
           Dim partv As New Profile.PartVertices
           partv.SetPresent()
@@ -339,7 +339,7 @@ Public Class PackageFile
             ' A, B(break), C gives the runs [A, B] and [C].
             If v.isBreak Then
               partv.Vertex.Add(vx)
-              part.Vertices.Add(partv)
+              extrusion.Vertices.Add(partv)
               partv = New Profile.PartVertices
               partv.SetPresent()
             Else
@@ -347,8 +347,8 @@ Public Class PackageFile
             End If
           Next
           ' A list that ends with a break adds no empty trailing run.
-          If partv.Vertex.Count > 0 Then part.Vertices.Add(partv)
-          ppart.Add(part)
+          If partv.Vertex.Count > 0 Then extrusion.Vertices.Add(partv)
+          ppart.Add(extrusion)
         Next
         prof.Parts.Add(ppart)
       Next
@@ -562,34 +562,34 @@ Public Class ProfilePackage
     ' Child names are matched case-sensitively, so the description tag must be spelled
     ' "Description".
     Do Until stream.IsAtEnd(Token)
-      Dim itw = stream.PeekStart
-      Select Case itw.Name
+      Dim tok = stream.PeekStart
+      Select Case tok.Name
         Case "comment"
           Dim comment As New MstsComment
-          comment.ReadFromStream(itw, stream)
+          comment.ReadFromStream(tok, stream)
           comments.Add(comment)
         Case "protect"
-          protect.ReadFromStream(itw, stream)
+          protect.ReadFromStream(tok, stream)
         Case "title"
-          title.ReadFromStream(itw, stream)
+          title.ReadFromStream(tok, stream)
         Case "Description"
-          description.ReadFromStream(itw, stream)
+          description.ReadFromStream(tok, stream)
         Case "owner_name"
-          ownerName.ReadFromStream(itw, stream)
+          ownerName.ReadFromStream(tok, stream)
         Case "owner_email"
-          ownerEmail.ReadFromStream(itw, stream)
+          ownerEmail.ReadFromStream(tok, stream)
         Case "url"
-          url.ReadFromStream(itw, stream)
+          url.ReadFromStream(tok, stream)
         Case "owner_key"
-          ownerKey.ReadFromStream(itw, stream)
+          ownerKey.ReadFromStream(tok, stream)
         ' Add throws on a duplicate profile tag.
         Case "profile"
-          Dim com As New Profile
-          com.ReadFromStream(itw, stream)
-          profile.Add(com.Tag, com)
+          Dim prof As New Profile
+          prof.ReadFromStream(tok, stream)
+          profile.Add(prof.Tag, prof)
         Case Else
           ' An unexpected child stops reading the rest of this package.
-          ParserUnexpectedChild(itw, stream)
+          ParserUnexpectedChild(tok, stream)
           Exit Sub
       End Select
       stream.SkipWhiteSpace()
