@@ -49,15 +49,15 @@ Public Class DynCertReader
         Return BitConverter.ToSingle(l, 0)
     End Function
     Public Overrides Function ReadStart() As MstsToken
-        ' A token header is a UInt32 id, a UInt32 length, a one-byte name length, then that
-        ' many 2-byte characters.
+        ' A token header is a UInt32 id, a UInt32 length, a one-byte tag length, then the
+        ' tag in that many 2-byte characters.
         Dim offset As UInt32 = basestream.Position
         Dim tId As UInt32 = GetUint()
         Dim length As UInt32 = GetUint()
         Dim l As Integer = Read()
-        Dim sFild As String = ""
-        If l > 0 Then sFild = ReadUnicode(l)
-        Return fTokens.GetTokenById(tId, offset, length, sFild)
+        Dim tag As String = ""
+        If l > 0 Then tag = ReadUnicode(l)
+        Return fTokens.GetTokenById(tId, offset, length, tag)
     End Function
     Public Overrides Function PeekStart() As MstsToken
         ' The position is restored so that ReadParameter reads the same header again.

@@ -60,14 +60,13 @@ Public Class MstsDppReader
         Dim len As Integer = Read()
         Dim tag As String = ""
         If len > 0 Then tag = ReadUnicode(len)
-        ' getTokenByid returns Object, hence the cast.
-        Return CType(getTokenByid(id, startPos, offset, tag), MstsToken)
+        Return getTokenByid(id, startPos, offset, tag)
     End Function
 
     ''' <summary>
     ''' The offset parameter receives the block start, and len receives the header's length field.
     ''' </summary>
-    Public Function getTokenByid(ByVal id As UInteger, ByVal offset As UInteger, ByVal len As UInteger, ByVal tag As String) As Object
+    Public Function getTokenByid(ByVal id As UInteger, ByVal offset As UInteger, ByVal len As UInteger, ByVal tag As String) As MstsToken
         ' Ids outside 1 to 63 keep this default: an empty name and id 0, but with the start and
         ' length intact so the block can still be measured.
         Dim result As MstsToken = New MstsToken("", tag, 0, offset, len)
