@@ -25,10 +25,6 @@ Public Class TsectionFile
 
         readStream = New MstsUniReader
 
-        Dim rf As New MstsRouteFile()
-        Dim l As New List(Of MstsParameter)()
-        l.Add(rf)
-
         readStream.OpenRead(fileName, "F"c, "0"c)
 
         ' Parsing stops once two or fewer bytes remain unread, so those trailing bytes are never

@@ -1051,8 +1051,8 @@ Public Class dppPackage
 
         Public Overrides Sub WriteContentToStream(ByVal stream As MstsStreamWriter, ByVal indent As Byte)
             ' Each part is written only if its IsNull is False.
-            For Each psrt As dppPart In part
-                If Not psrt.IsNull Then psrt.WriteToStream(stream, indent)
+            For Each prt As dppPart In part
+                If Not prt.IsNull Then prt.WriteToStream(stream, indent)
             Next
         End Sub
     End Class
